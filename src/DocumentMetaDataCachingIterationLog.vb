@@ -94,7 +94,7 @@ Public Class DocumentMetaDataCachingIterationLog
     ' Created on the first call and then reused by every later call.
     Static sortingSupporter As SortingSupporter(Of DocumentMetaDataCachingIterationLog)
     If sortingSupporter Is Nothing Then
-      sortingSupporter = SortingSupporter(Of DocumentMetaDataCachingIterationLog).Create(IterationLog.IterationStartDescriptor.Name, ComponentModel.ListSortDirection.Descending)
+      sortingSupporter = Foundation.SortingSupporter(Of DocumentMetaDataCachingIterationLog).Create(IterationLog.IterationStartDescriptor.Name, ComponentModel.ListSortDirection.Descending)
     End If
 
     Return sortingSupporter

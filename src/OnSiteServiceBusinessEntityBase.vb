@@ -183,7 +183,7 @@ Public Class OnSiteServiceBusinessEntityBase
                 With EmailOptionsCode
                     ' A null port means 25 and a null SSL flag means off. Host, user name and
                     ' password come from String1, String4 and String5.
-                    Return New OssSmtpEmail.OssSmtpDetails() With {.Host = .String1, .SmtpUserName = .String4, .SmtpPassword = .String5, .EnableSsl = .Boolean1.GetValueOrDefault, .PortNumber = If(.Integer1, 25)}.GetSelf
+                    Return New OssSmtpEmail.OssSmtpDetails() With {.Host = EmailOptionsCode.String1, .SmtpUserName = EmailOptionsCode.String4, .SmtpPassword = EmailOptionsCode.String5, .EnableSsl = EmailOptionsCode.Boolean1.GetValueOrDefault, .PortNumber = If(EmailOptionsCode.Integer1, 25)}.GetSelf
                 End With
             End Get
         End Property

@@ -91,8 +91,8 @@ Public MustInherit Class ReportExcelGenerator(Of TExportData)
         'If the file name is beyond the maximum allowable file path, truncate the file name
         If fileName.Length > 260 Then
             Dim lengthAdjustment As Integer = 260 - fileName.Length
-            Dim reportNameElipsisAdjusted As String = $"{safeReportName.LeftWithElispis(safeReportName.Length - lengthAdjustment)} - {safeDateString}{originalFilePathExtension}"
-            filePath = Path.Combine(Path.GetDirectoryName(originalFilePath), reportNameElipsisAdjusted)
+            Dim reportNameElipsisAdjusted As String = $"{safeReportName.LeftWithElispis(safeReportName.Length + lengthAdjustment)} - {safeDateString}{originalFilePathExtension}"
+            filePath = Path.Combine(sourceDirectory, reportNameElipsisAdjusted)
         End If
         Return filePath
     End Function

@@ -334,14 +334,15 @@ Public Class ScheduleEvent
    End Property
 
    ''' <summary>
-   ''' Weekly with a count of 1 has no beginning, so the day list stands alone; otherwise both
-   ''' parts are joined, as in "Every 2 weeks, Every Monday, Friday".
+   ''' Weekly with a count of 1 has no beginning, so the day list stands alone, and daily has no
+   ''' end, so the beginning stands alone; otherwise both parts are joined, as in "Every 2 weeks,
+   ''' Every Monday, Friday".
    ''' </summary>
    Private Function GetRepeaterSummary(startDate As DateTime) As String
       Dim s = GetSummaryBeginning()
       Dim e = GetSummaryEnd(startDate)
       If Not String.IsNullOrEmpty(s) Then
-         Return $"{s}, {e}"
+         Return If(String.IsNullOrEmpty(e), s, $"{s}, {e}")
       End If
       Return e
    End Function
@@ -630,7 +631,7 @@ Public Class ScheduleEvent
    End Function
 
    Protected Shared Function GetLoadBuilder(schedules As List(Of Schedule)) As SqlLoadBuilderWithContext(Of ScheduleEvent)
-      Dim LB = GetLoadBuilder(Of ScheduleEvent)()
+      Dim LB = BusinessEntityBaseWithSavePattern.GetLoadBuilder(Of ScheduleEvent)()
       ' Duplicate ScheduleIDs in schedules make ToDictionary throw.
       Dim DictSchedules = schedules.ToDictionary(Function(s) s.ScheduleID)
       LB.DatabaseTable = SCHEDULE_EVENT_DATABASE_TABLE

@@ -1,0 +1,158 @@
+' Stand-in for FenvoRix.OnSiteBusinessEntities (the OnSite Companion entities, not to be had
+' here): the OnSite bases and connectivity, users, codes and option codes, service providers and
+' the link-table loader. Called members only, written from the OnSite Service entities' calls.
+Imports System.Data.SqlClient
+
+''' <summary>
+''' The OnSite Companion database ("OnSite Connection") and the OnSite Service database that the
+''' companion reaches too ("OnSite Service Connection"), both named in the host's config file.
+''' </summary>
+Public Class OnSiteConnectivity
+    Public Const COMPANION_CONNECTION_NAME As String = "OnSite Connection"
+    Public Const SERVICE_CONNECTION_NAME As String = "OnSite Service Connection"
+    Public Const APPLICATION_NAME As String = "OnSite Companion"
+
+    Public ReadOnly Property Companion As New ConnectivitySqlConnection(COMPANION_CONNECTION_NAME, APPLICATION_NAME)
+    Public ReadOnly Property OnSiteService As New ConnectivitySqlConnection(SERVICE_CONNECTION_NAME, APPLICATION_NAME)
+
+    Public ReadOnly Property IsOnline As Boolean
+        Get
+            Return Companion.IsInitialised
+        End Get
+    End Property
+
+    Public Function GetSqlConnection() As SqlConnection
+        Return Companion.GetSqlConnection()
+    End Function
+End Class
+
+Public Class OnSiteBusinessEntityBase
+    Inherits BusinessEntityBaseWithSavePattern
+
+    Public Shared ReadOnly Property Connectivity As New OnSiteConnectivity
+End Class
+
+Public Class OnSiteBusinessEntityBaseWithSavePattern
+    Inherits OnSiteBusinessEntityBase
+
+    Public Shared Function GetLoadBuilder3G(Of T As BusinessEntityBase)() As SqlLoadBuilderWithContext(Of T)
+        Return GetLoadBuilder(Of T)()
+    End Function
+End Class
+
+Public Enum PermissionCodeEnum
+    EditReportEmailer
+End Enum
+
+''' <summary>An OnSite Companion user.</summary>
+Public Class User
+    Public Property UserID As Guid
+    Public Property FullName As String
+    Public Property WorkEmail As String
+
+    ''' <summary>Every user of the companion database.</summary>
+    Public Shared ReadOnly Property AllUsers As IEnumerable(Of User)
+        Get
+            Throw New NotImplementedException("Users: see the issue 'Entities load and save'.")
+        End Get
+    End Property
+End Class
+
+''' <summary>A service provider; only the statutory requirements override is described here.</summary>
+Public Class ServiceProvider
+    Public Shared ReadOnly OverrideRequirementsDescriptor As BusinessEntityPropertyDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of ServiceProvider, Boolean)(Function(s) s.OverrideRequirements)
+    Public Shared ReadOnly OverrideRequirementsUntilDateDescriptor As BusinessEntityPropertyDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of ServiceProvider, Date?)(Function(s) s.OverrideRequirementsUntilDate)
+
+    <BusinessEntityPropertyDescriptor(SqlDbType.Bit)>
+    Public Property OverrideRequirements As Boolean
+    <BusinessEntityPropertyDescriptor(SqlDbType.DateTime)>
+    Public Property OverrideRequirementsUntilDate As Date?
+End Class
+
+Public Enum BusinessDomainPropertyDataTypeEnum
+    TextValue
+End Enum
+
+''' <summary>An OnSite Companion option code with its named text properties.</summary>
+Public Class Code
+    Inherits OnSiteBusinessEntityBaseWithSavePattern
+
+    Public Enum PropertyNames
+        Text1
+        Text2
+    End Enum
+
+    Public Property DomainNumber As Integer
+    Public Property CodeNumber As Integer
+    Public Property Date1 As Date?
+    Public ReadOnly Property Properties As New Dictionary(Of PropertyNames, String)
+
+    Public Function Save(sqlConn As SqlConnection, sqlTrans As SqlTransaction) As Integer
+        Throw New NotImplementedException("Companion codes: see the issue 'Service provider override expiry and document metadata caching'.")
+    End Function
+End Class
+
+Public NotInheritable Class BusinessEntityOptions
+    Private Sub New()
+    End Sub
+
+    Public Shared Function GetOptionsCode(situationAwareServiceProvider As IServiceProvider, domain As Integer, code As Integer) As Code
+        Throw New NotImplementedException("Option codes: see the issue 'Entities load and save'.")
+    End Function
+End Class
+
+''' <summary>Ensures that an option code and its properties exist in the service database.</summary>
+Public Module OptionCodeStore
+    Public Sub EnsureOptionCodeExists(serviceSqlConn As SqlConnection, situationAwareServiceProvider As IServiceProvider, domain As Integer, code As Integer, name As String, serviceSqlTrans As SqlTransaction)
+        Throw New NotImplementedException("Option codes: see the issue 'Entities load and save'.")
+    End Sub
+
+    Public Sub EnsureOptionCodePropertyExists(serviceSqlConn As SqlConnection, situationAwareServiceProvider As IServiceProvider, domain As Integer, code As Integer,
+                                              propertyName As Code.PropertyNames, name As String, description As String, defaultValue As String,
+                                              dataType As BusinessDomainPropertyDataTypeEnum, serviceSqlTrans As SqlTransaction)
+        Throw New NotImplementedException("Option codes: see the issue 'Entities load and save'.")
+    End Sub
+End Module
+
+Public Module CreateOnSiteSqlLoadBuilder
+    ''' <summary>
+    ''' Loads the rows of a link table: one column picks the entity a row belongs to, the others
+    ''' are handed to their setters.
+    ''' </summary>
+    Public Class NewOnSiteSqlLoadBuilder(Of T)
+        Private m_ConstructorColumn As BusinessEntityPropertyDescriptor
+        Private m_Constructor As Func(Of Object, T)
+        Private ReadOnly m_Columns As New List(Of Tuple(Of BusinessEntityPropertyDescriptor, Action(Of T, Object)))
+
+        Public Property SqlTable As String
+        Public Property EndLoadEntity As Boolean = True
+        Public Property BeginLoadEntity As Boolean = True
+
+        Public Sub SetBusinessEntityConstructorFunction(Of TKey)(descriptor As BusinessEntityPropertyDescriptor, constructor As Func(Of TKey, T))
+            m_ConstructorColumn = descriptor
+            m_Constructor = Function(v) constructor(CType(v, TKey))
+        End Sub
+
+        Public Function AddColumn(Of TValue)(descriptor As BusinessEntityPropertyDescriptor, setter As Action(Of T, TValue)) As NewOnSiteSqlLoadBuilder(Of T)
+            m_Columns.Add(Tuple.Create(Of BusinessEntityPropertyDescriptor, Action(Of T, Object))(descriptor, Sub(e, v) setter(e, CType(v, TValue))))
+            Return Me
+        End Function
+
+        Public Function Load(sqlConn As SqlConnection, Optional sqlTrans As SqlTransaction = Nothing) As List(Of T)
+            Dim result As New List(Of T)
+            Dim columns = {m_ConstructorColumn}.Concat(m_Columns.Select(Function(c) c.Item1)).Select(Function(d) $"[{d.DatabaseColumnName}]")
+            Using cmd As New SqlCommand($"SELECT {String.Join(", ", columns)} FROM [{SqlTable}]", sqlConn, sqlTrans)
+                Using reader = cmd.ExecuteReader()
+                    While reader.Read()
+                        Dim entity = m_Constructor(reader.GetValue(0))
+                        For i = 0 To m_Columns.Count - 1
+                            m_Columns(i).Item2.Invoke(entity, If(reader.IsDBNull(i + 1), Nothing, reader.GetValue(i + 1)))
+                        Next
+                        result.Add(entity)
+                    End While
+                End Using
+            End Using
+            Return result
+        End Function
+    End Class
+End Module
