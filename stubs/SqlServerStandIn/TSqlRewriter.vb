@@ -137,6 +137,8 @@ Friend Module TSqlRewriter
         Dim first = Regex.Match(sql, "^\s*\(*\s*(\w+)").Groups(1).Value.ToUpperInvariant()
         result.Command = CUShort(If(first = "INSERT", &HC3, If(first = "UPDATE", &HC5, If(first = "DELETE", &HC4, If(first = "SELECT" OrElse first = "WITH", &HC1, 0)))))
         result.IsTransactionFree = Regex.IsMatch(sql, "^(CREATE|DROP)\s+DATABASE\b", Options)
+        ' SQL Server drops a database that idle pooled sessions still hold; PostgreSQL needs FORCE.
+        If Regex.IsMatch(sql, "^DROP\s+DATABASE\b", Options) Then result.Sql &= " WITH (FORCE)"
         Return result
     End Function
 

@@ -1,0 +1,57 @@
+Imports System.Configuration
+Imports System.Data.SqlClient
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' The databases of a test run on the SQL Server stand-in: the service database named in
+''' App.config, made anew and upgraded once per run, and spare databases made on demand.
+''' </summary>
+Public Module TestDatabase
+    Private ReadOnly s_Service As New Lazy(Of String)(Function()
+                                                          Dim connectionString = ConfigurationManager.ConnectionStrings("OnSite Service Connection").ConnectionString
+                                                          Recreate(New SqlConnectionStringBuilder(connectionString).InitialCatalog)
+                                                          Using connection As New SqlConnection(connectionString)
+                                                              connection.Open()
+                                                              OnSiteServiceDatabaseSchemaManagement.Instance().UpgradeDatabase(connection)
+                                                          End Using
+                                                          Return connectionString
+                                                      End Function)
+
+    ''' <summary>The upgraded service database of App.config.</summary>
+    Public ReadOnly Property ServiceConnectionString As String
+        Get
+            Return s_Service.Value
+        End Get
+    End Property
+
+    ''' <summary>An empty database of that name, on the same server.</summary>
+    Public Function Recreate(name As String) As String
+        Dim builder As New SqlConnectionStringBuilder(ConfigurationManager.ConnectionStrings("OnSite Service Connection").ConnectionString) With {.InitialCatalog = "master"}
+        Using connection As New SqlConnection(builder.ConnectionString)
+            connection.Open()
+            Execute(connection, $"DROP DATABASE IF EXISTS [{name}]")
+            Execute(connection, $"CREATE DATABASE [{name}]")
+        End Using
+        builder.InitialCatalog = name
+        Return builder.ConnectionString
+    End Function
+
+    Public Function Open(connectionString As String) As SqlConnection
+        Dim connection As New SqlConnection(connectionString)
+        connection.Open()
+        Return connection
+    End Function
+
+    Public Function Execute(connection As SqlConnection, sql As String) As Integer
+        Using cmd As New SqlCommand(sql, connection)
+            Return cmd.ExecuteNonQuery()
+        End Using
+    End Function
+
+    Public Function Scalar(connection As SqlConnection, sql As String) As Object
+        Using cmd As New SqlCommand(sql, connection)
+            Return cmd.ExecuteScalar()
+        End Using
+    End Function
+End Module
