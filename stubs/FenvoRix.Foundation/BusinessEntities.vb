@@ -317,8 +317,15 @@ Public Class BusinessEntityBaseWithSavePattern
         End Get
     End Property
 
+    ''' <summary>
+    ''' Writes antecedences, then the entity's own row (insert when new, update when changed, delete
+    ''' when removed from its collection), then dependencies. EndSaveEntity accepts the new state.
+    ''' </summary>
     Public Function SaveEntity(sqlConn As SqlConnection, Optional sqlTrans As SqlTransaction = Nothing) As Integer
-        Throw New NotImplementedException("Saving entities: see the issue 'Entities load and save'.")
+        If PersistenceState = IPersistenceState.PersistenceStateEnum.Deleted Then Return SaveDeletedEntity(sqlConn, sqlTrans)
+        Dim count = SaveAntecedences(sqlConn, sqlTrans)
+        If PersistenceState <> IPersistenceState.PersistenceStateEnum.Unchanged Then count += GetSaveBuilder().Save(PersistenceState = IPersistenceState.PersistenceStateEnum.IsNew, sqlConn, sqlTrans)
+        Return count + SaveDependencies(sqlConn, sqlTrans)
     End Function
 
     Protected Overridable Function SaveAntecedences(ByVal sqlConn As SqlConnection, Optional ByVal sqlTrans As SqlTransaction = Nothing) As Integer
@@ -334,7 +341,7 @@ Public Class BusinessEntityBaseWithSavePattern
     End Function
 
     Protected Overridable Function SaveDeleted(sqlConn As SqlConnection, Optional sqlTrans As SqlTransaction = Nothing) As Integer
-        Throw New NotImplementedException("Deleting entities: see the issue 'Entities load and save'.")
+        Return GetSaveBuilder().Delete(sqlConn, sqlTrans)
     End Function
 
     Friend Function SaveDeletedEntityInternal(sqlConn As SqlConnection, sqlTrans As SqlTransaction) As Integer

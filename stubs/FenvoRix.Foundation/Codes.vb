@@ -36,16 +36,24 @@ Public Class ConnectivitySqlConnection
     End Function
 End Class
 
-''' <summary>Narrows a code load to one domain and code through a temporary filter table.</summary>
+''' <summary>Narrows a code load to a domain, or one code, through a temporary filter table.</summary>
 Public Class CodeLoadOptions
     Public Property CodeNumber As Integer?
     Public Property DomainNumber As Integer?
     Public Property CodeDatabaseTableName As String
     Public Property WasFilterTableCreated As Boolean
-    Public ReadOnly Property FilterTableName As String = "#CodeFilter"
+    Public ReadOnly Property FilterTableName As String = "#CodeFilter" & Guid.NewGuid().ToString("N")
 
+    ''' <summary>Fills the filter table with the keys of the codes that the numbers set pick.</summary>
     Public Sub CreateAndPopulateFilterTable(sqlConn As SqlConnection, sqlTrans As SqlTransaction)
-        Throw New NotImplementedException("Code filter table: see the issue 'Entities load and save'.")
+        Dim conditions As New List(Of String)
+        Dim values As New List(Of Object)
+        If DomainNumber.HasValue Then conditions.Add("[DomainNumber] = @p" & values.Count) : values.Add(DomainNumber.Value)
+        If CodeNumber.HasValue Then conditions.Add("[CodeNumber] = @p" & values.Count) : values.Add(CodeNumber.Value)
+        If conditions.Count = 0 Then Return
+        SqlHelper.Execute($"CREATE TABLE {FilterTableName} ([DomainNumber] int NOT NULL, [CodeNumber] int NOT NULL)", sqlConn, sqlTrans)
+        SqlHelper.Execute($"INSERT INTO {FilterTableName} ([DomainNumber], [CodeNumber]) SELECT [DomainNumber], [CodeNumber] FROM [dbo].[{CodeDatabaseTableName}] WHERE {String.Join(" AND ", conditions)}", sqlConn, sqlTrans, values)
+        WasFilterTableCreated = True
     End Sub
 End Class
 
@@ -281,11 +289,72 @@ Public Class CodeBase
 
     Public Overridable Sub ReloadFromDatabase(Optional sqlconn As SqlConnection = Nothing, Optional sqlTrans As SqlTransaction = Nothing)
     End Sub
+
+    Private Shared ReadOnly Property ValueDescriptors As BusinessEntityPropertyDescriptor()
+        Get
+            Return {NameDescriptor, DescriptionDescriptor, ActiveDescriptor, String1Descriptor, String2Descriptor, String3Descriptor, String4Descriptor, String5Descriptor,
+                    Integer1Descriptor, Integer2Descriptor, Integer3Descriptor, Boolean1Descriptor, Boolean2Descriptor, Boolean3Descriptor}
+        End Get
+    End Property
+
+    Private Shared ReadOnly Property AuditDateDescriptors As BusinessEntityPropertyDescriptor()
+        Get
+            Return {AuditDate1Descriptor, AuditDate2Descriptor, AuditDate3Descriptor}
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Codes are keyed by domain and code number and loaded in a data context, so that a reload
+    ''' refreshes the code already known. The audit dates are stored as UTC.
+    ''' </summary>
+    Public Shared Shadows Function GetLoadBuilder(Of T As {CodeBase, New})(queryTimeout As Integer) As SqlLoadBuilderWithContext(Of T)
+        Dim builder = BusinessEntityBaseWithSavePattern.GetLoadBuilder(Of T)(queryTimeout)
+        Dim factory = builder.GetAndSetEntityFactory(Of Integer, Integer)(Function() New T, False)
+        factory.UseDataContext = True
+        factory.AddDataKeyElement(Of Integer)(DomainNumberDescriptor, Sub(k, v) k.Element1 = v).AddDataKeyElement(Of Integer)(CodeNumberDescriptor, Sub(k, v) k.Element2 = v)
+        For Each descriptor In {DomainNumberDescriptor, CodeNumberDescriptor}.Concat(ValueDescriptors)
+            builder.AddColumn(Of Object)(descriptor, Sub(c, v) c.SetValue(descriptor, v))
+        Next
+        For Each descriptor In AuditDateDescriptors
+            builder.AddUtcDateColumn(descriptor, Sub(c, v) c.SetValue(descriptor, v))
+        Next
+        Return builder
+    End Function
+
+    Protected Overrides Function GetNewDataKey() As DataKey
+        Dim key As New DataKey(Of Integer, Integer)
+        key.Element1 = key.GetNewElement(DomainNumberDescriptor, DomainNumber)
+        key.Element2 = key.GetNewElement(CodeNumberDescriptor, CodeNumber)
+        Return key
+    End Function
+
+    Protected Overrides Function GetSaveBuilder() As SqlBuilder
+        Dim builder = MyBase.GetSaveBuilder()
+        builder.AddColumn(DomainNumberDescriptor, DomainNumber).IsPrimaryKeyColumn = True
+        builder.AddColumn(CodeNumberDescriptor, CodeNumber).IsPrimaryKeyColumn = True
+        For Each descriptor In ValueDescriptors
+            builder.AddColumn(descriptor, GetValue(Of Object)(descriptor))
+        Next
+        For Each descriptor In AuditDateDescriptors
+            builder.AddUtcDateColumn(descriptor, GetValue(Of Date?)(descriptor))
+        Next
+        Return builder
+    End Function
 End Class
 
-''' <summary>A group of option codes. A new domain holds only the codes added to it.</summary>
+''' <summary>
+''' A group of option codes. A new domain holds only the codes added to it; a loaded one loads its
+''' codes on the first GetCode.
+''' </summary>
 Public Class DomainBase(Of TCode As CodeBase)
     Inherits BusinessEntityBaseWithSavePattern
+
+    Public Shared ReadOnly DomainNumberDescriptor As BusinessEntityPropertyDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of DomainBase(Of TCode), Integer)(Function(d) d.DomainNumber)
+    Public Shared ReadOnly NameDescriptor As BusinessEntityPropertyDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of DomainBase(Of TCode), String)(Function(d) d.Name)
+    Public Shared ReadOnly DescriptionDescriptor As BusinessEntityPropertyDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of DomainBase(Of TCode), String)(Function(d) d.Description)
+    Public Shared ReadOnly ActiveDescriptor As BusinessEntityPropertyDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of DomainBase(Of TCode), Boolean)(Function(d) d.Active)
+
+    Private m_CodesLoaded As Boolean
 
     Public Property DomainNumber As Integer
     Public Property Name As String
@@ -293,8 +362,27 @@ Public Class DomainBase(Of TCode As CodeBase)
     Public Property Active As Boolean
     Public ReadOnly Property Codes As New List(Of TCode)
 
+    Public Shared Shadows Function GetLoadBuilder(Of T As {DomainBase(Of TCode), New})(queryTimeout As Integer) As SqlLoadBuilderWithContext(Of T)
+        Dim builder = BusinessEntityBaseWithSavePattern.GetLoadBuilder(Of T)(queryTimeout)
+        builder.GetAndSetEntityFactory(Of Integer)(Function() New T, False).AddDataKeyElement(Of Integer)(DomainNumberDescriptor, Sub(k, v) k.Element1 = v)
+        builder.AddColumn(Of Integer)(DomainNumberDescriptor, Sub(d, v) d.DomainNumber = v)
+        builder.AddColumn(Of String)(NameDescriptor, Sub(d, v) d.Name = v)
+        builder.AddColumn(Of String)(DescriptionDescriptor, Sub(d, v) d.Description = v)
+        builder.AddColumn(Of Boolean)(ActiveDescriptor, Sub(d, v) d.Active = v)
+        Return builder
+    End Function
+
     Public Function GetCode(codeNumber As Integer) As TCode
-        Return Codes.FirstOrDefault(Function(c) c.CodeNumber = codeNumber)
+        SyncLock Codes
+            If Not m_CodesLoaded AndAlso PersistenceState <> IPersistenceState.PersistenceStateEnum.IsNew Then
+                Using connection = GetConnectivity().GetSqlConnection()
+                    connection.Open()
+                    Codes.AddRange(GetCodeLoadMethod()(New CodeLoadOptions With {.DomainNumber = DomainNumber, .CodeDatabaseTableName = GetCodeDatabaseTableName()}, connection, Nothing))
+                End Using
+                m_CodesLoaded = True
+            End If
+            Return Codes.FirstOrDefault(Function(c) c.CodeNumber = codeNumber)
+        End SyncLock
     End Function
 
     Protected Overridable Function GetCodeDatabaseTableName() As String

@@ -44,6 +44,26 @@ Public MustInherit Class IterationLog
     Public Sub FinishIteration()
         IterationEnd = Date.Now
     End Sub
+    ''' <summary>
+    ''' Stores the log in its table and its events in the table of the same name with "Event"
+    ''' after it, over the connection given or one from the gateway connectivity.
+    ''' </summary>
+    Public Function Save(Optional sqlConn As SqlConnection = Nothing, Optional sqlTrans As SqlTransaction = Nothing) As Long
+        If sqlConn Is Nothing Then
+            Using connection = GetGatewayConnectivity().GetSqlConnection()
+                connection.Open()
+                Return Save(connection, Nothing)
+            End Using
+        End If
+        ID = Convert.ToInt64(SqlHelper.Scalar($"INSERT INTO [dbo].[{DatabaseTableName}] ([IterationStartUTC], [IterationEndUTC], [Description], [ErroneousIteration]) VALUES (@p0, @p1, @p2, @p3); SELECT CAST(SCOPE_IDENTITY() AS bigint)",
+                                              sqlConn, sqlTrans, New Object() {IterationStart.ToUniversalTime(), IterationEnd.ToUniversalTime(), If(Description, ""), ErroneousIteration}))
+        For Each logEvent In GetLogEventCollections().SelectMany(Function(c) c.Select(Function(e) (c.EventType, e)))
+            SqlHelper.Execute($"INSERT INTO [dbo].[{DatabaseTableName}Event] ([IterationLogID], [EventType], [ObjectAlias], [Action], [Description], [ErroneousEntry]) VALUES (@p0, @p1, @p2, @p3, @p4, @p5)",
+                              sqlConn, sqlTrans, New Object() {ID, logEvent.EventType, If(logEvent.e.ObjectAlias, ""), If(logEvent.e.Action, ""), If(logEvent.e.Description, ""), logEvent.e.ErroneousEntry})
+        Next
+        Return ID.Value
+    End Function
+
 
     Protected MustOverride Function GetLogEventCollections() As IEnumerable(Of IterationLogEventCollection)
     Protected MustOverride ReadOnly Property DatabaseTableName As String
@@ -85,12 +105,34 @@ End Class
 
 ''' <summary>
 ''' The stored state of one processor of the service host: whether it runs, how often, and when
-''' it last started and completed.
+''' it last started and completed (UTC).
 ''' </summary>
 Public Class CsServiceIterationProcessorState
     Inherits BusinessEntityBaseWithSavePattern
 
     Public Shared ReadOnly IDDescriptor As BusinessEntityPropertyDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of CsServiceIterationProcessorState, Integer)(Function(s) s.ID)
+    Public Shared ReadOnly NameDescriptor As BusinessEntityPropertyDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of CsServiceIterationProcessorState, String)(Function(s) s.Name)
+    Public Shared ReadOnly EnabledDescriptor As BusinessEntityPropertyDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of CsServiceIterationProcessorState, Boolean)(Function(s) s.Enabled)
+    Public Shared ReadOnly PollingIntervalDescriptor As BusinessEntityPropertyDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of CsServiceIterationProcessorState, Integer)(Function(s) s.PollingInterval)
+    Public Shared ReadOnly StatusDescriptor As BusinessEntityPropertyDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of CsServiceIterationProcessorState, Integer)(Function(s) s.Status)
+    Public Shared ReadOnly LastStartedUTCDescriptor As BusinessEntityPropertyDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of CsServiceIterationProcessorState, Date?)(Function(s) s.LastStartedUTC)
+    Public Shared ReadOnly LastCompletedUTCDescriptor As BusinessEntityPropertyDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of CsServiceIterationProcessorState, Date?)(Function(s) s.LastCompletedUTC)
+    Public Shared ReadOnly LastDurationDescriptor As BusinessEntityPropertyDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of CsServiceIterationProcessorState, Integer?)(Function(s) s.LastDuration)
+
+    Private ReadOnly m_Values As New Dictionary(Of BusinessEntityPropertyDescriptor, Object)
+
+    Private Function GetValue(Of TValue)(descriptor As BusinessEntityPropertyDescriptor) As TValue
+        Dim value As Object = Nothing
+        Return If(m_Values.TryGetValue(descriptor, value), CType(value, TValue), Nothing)
+    End Function
+
+    Private Sub SetValue(descriptor As BusinessEntityPropertyDescriptor, value As Object)
+        Dim current As Object = Nothing
+        m_Values.TryGetValue(descriptor, current)
+        If Object.Equals(current, value) Then Return
+        m_Values(descriptor) = value
+        OnPropertyChanged(descriptor)
+    End Sub
 
     Public ReadOnly Property ID As Integer
         Get
@@ -99,13 +141,99 @@ Public Class CsServiceIterationProcessorState
     End Property
 
     Public Property Name As String
+        Get
+            Return GetValue(Of String)(NameDescriptor)
+        End Get
+        Set(value As String)
+            SetValue(NameDescriptor, value)
+        End Set
+    End Property
+
     Public Property Enabled As Boolean
+        Get
+            Return GetValue(Of Boolean)(EnabledDescriptor)
+        End Get
+        Set(value As Boolean)
+            SetValue(EnabledDescriptor, value)
+        End Set
+    End Property
+
+    ''' <summary>Seconds between iterations.</summary>
     Public Property PollingInterval As Integer
+        Get
+            Return GetValue(Of Integer)(PollingIntervalDescriptor)
+        End Get
+        Set(value As Integer)
+            SetValue(PollingIntervalDescriptor, value)
+        End Set
+    End Property
+
     Public Property Status As Integer
+        Get
+            Return GetValue(Of Integer)(StatusDescriptor)
+        End Get
+        Set(value As Integer)
+            SetValue(StatusDescriptor, value)
+        End Set
+    End Property
+
     Public Property LastStartedUTC As Date?
+        Get
+            Return GetValue(Of Date?)(LastStartedUTCDescriptor)
+        End Get
+        Set(value As Date?)
+            SetValue(LastStartedUTCDescriptor, value)
+        End Set
+    End Property
+
     Public Property LastCompletedUTC As Date?
+        Get
+            Return GetValue(Of Date?)(LastCompletedUTCDescriptor)
+        End Get
+        Set(value As Date?)
+            SetValue(LastCompletedUTCDescriptor, value)
+        End Set
+    End Property
+
+    ''' <summary>Seconds that the last iteration took.</summary>
     Public Property LastDuration As Integer?
-    Public Property StartDelay As Integer
+        Get
+            Return GetValue(Of Integer?)(LastDurationDescriptor)
+        End Get
+        Set(value As Integer?)
+            SetValue(LastDurationDescriptor, value)
+        End Set
+    End Property
+
+    Private Shared ReadOnly Property StateDescriptors As BusinessEntityPropertyDescriptor()
+        Get
+            Return {NameDescriptor, EnabledDescriptor, PollingIntervalDescriptor, StatusDescriptor, LastStartedUTCDescriptor, LastCompletedUTCDescriptor, LastDurationDescriptor}
+        End Get
+    End Property
+
+    ''' <summary>A load builder that reads the state columns; the derived class sets the factory.</summary>
+    Public Shared Shadows Function GetLoadBuilder(Of T As CsServiceIterationProcessorState)() As SqlLoadBuilderWithContext(Of T)
+        Dim builder = BusinessEntityBaseWithSavePattern.GetLoadBuilder(Of T)()
+        For Each descriptor In StateDescriptors
+            builder.AddColumn(Of Object)(descriptor, Sub(s, v) s.m_Values(descriptor) = v)
+        Next
+        Return builder
+    End Function
+
+    Protected Overrides Function GetNewDataKey() As DataKey
+        Dim key As New DataKey(Of Integer)
+        key.Element1 = key.GetNewElement(IDDescriptor, ID)
+        Return key
+    End Function
+
+    Protected Overrides Function GetSaveBuilder() As SqlBuilder
+        Dim builder = MyBase.GetSaveBuilder()
+        builder.AddColumn(IDDescriptor, ID).IsPrimaryKeyColumn = True
+        For Each descriptor In StateDescriptors
+            builder.AddColumn(descriptor, GetValue(Of Object)(descriptor))
+        Next
+        Return builder
+    End Function
 
     Public Overridable Sub UpdateHostMachineNameIfSupported()
     End Sub

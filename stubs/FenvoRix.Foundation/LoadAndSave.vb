@@ -38,10 +38,79 @@ Public Class SqlBuilder
         Columns.Add(column)
         Return column
     End Function
+    ''' <summary>The value as it is stored: NULL for Nothing, enums as numbers, local dates as UTC.</summary>
+    Friend Shared Function ToDatabaseValue(value As Object, isUtcDate As Boolean) As Object
+        If value Is Nothing Then Return DBNull.Value
+        If TypeOf value Is [Enum] Then Return Convert.ToInt32(value)
+        If isUtcDate AndAlso TypeOf value Is Date Then Return DirectCast(value, Date).ToUniversalTime()
+        Return value
+    End Function
+
+    Friend Shared Function SqlOperator(op As Op) As String
+        Select Case op
+            Case Op.NotEqual : Return "<>"
+            Case Op.LessThan : Return "<"
+            Case Op.GreaterThan : Return ">"
+            Case Else : Return "="
+        End Select
+    End Function
+
+    Private Function GetValue(column As SqlBuilderColumn) As Object
+        If column.SaveDateTimeMinValueAsNull AndAlso TypeOf column.Value Is Date AndAlso DirectCast(column.Value, Date) = Date.MinValue Then Return DBNull.Value
+        Return ToDatabaseValue(column.Value, column.IsUtcDate)
+    End Function
+
+    ''' <summary>Inserts the row of a new entity, or updates a saved one by its primary key.</summary>
+    Friend Function Save(isNew As Boolean, sqlConn As SqlConnection, sqlTrans As SqlTransaction) As Integer
+        Dim parameters As New List(Of Object)
+        Dim parameter = Function(c As SqlBuilderColumn)
+                            parameters.Add(GetValue(c))
+                            Return "@p" & (parameters.Count - 1)
+                        End Function
+        Dim sql As String
+        If isNew Then
+            sql = $"INSERT INTO [dbo].[{TableName}] ({String.Join(", ", Columns.Select(AddressOf ColumnName))}) VALUES ({String.Join(", ", Columns.Select(parameter))})"
+        Else
+            Dim values = Columns.Where(Function(c) Not c.IsPrimaryKeyColumn).ToList()
+            If values.Count = 0 Then Return 0
+            sql = $"UPDATE [dbo].[{TableName}] SET {String.Join(", ", values.Select(Function(c) ColumnName(c) & " = " & parameter(c)))} WHERE {KeyCondition(parameter)}"
+        End If
+        Return Execute(sql, parameters, sqlConn, sqlTrans)
+    End Function
+
+    ''' <summary>Deletes the entity's row by its primary key.</summary>
+    Friend Function Delete(sqlConn As SqlConnection, sqlTrans As SqlTransaction) As Integer
+        Dim parameters As New List(Of Object)
+        Dim sql = $"DELETE FROM [dbo].[{TableName}] WHERE " & KeyCondition(Function(c)
+                                                                               parameters.Add(GetValue(c))
+                                                                               Return "@p" & (parameters.Count - 1)
+                                                                           End Function)
+        Return Execute(sql, parameters, sqlConn, sqlTrans)
+    End Function
+
+    Private Shared Function ColumnName(column As SqlBuilderColumn) As String
+        Return $"[{column.Descriptor.DatabaseColumnName}]"
+    End Function
+
+    Private Function KeyCondition(parameter As Func(Of SqlBuilderColumn, String)) As String
+        Dim keys = Columns.Where(Function(c) c.IsPrimaryKeyColumn).ToList()
+        If keys.Count = 0 Then Throw New InvalidOperationException($"The save builder of {TableName} has no primary key column.")
+        Return String.Join(" AND ", keys.Select(Function(c) ColumnName(c) & " = " & parameter(c)))
+    End Function
+
+    Private Shared Function Execute(sql As String, parameters As List(Of Object), sqlConn As SqlConnection, sqlTrans As SqlTransaction) As Integer
+        Using cmd As New SqlCommand(sql, sqlConn, sqlTrans)
+            For i = 0 To parameters.Count - 1
+                cmd.Parameters.AddWithValue("@p" & i, parameters(i))
+            Next
+            Return cmd.ExecuteNonQuery()
+        End Using
+    End Function
+
 
     ''' <summary>The local time given is stored as UTC.</summary>
     Public Function AddUtcDateColumn(descriptor As BusinessEntityPropertyDescriptor, value As Date?) As SqlBuilderColumn
-        Dim column = AddColumn(descriptor, value)
+        Dim column = AddColumn(descriptor, If(value.HasValue, CObj(value.Value), Nothing))
         column.IsUtcDate = True
         Return column
     End Function
@@ -61,38 +130,64 @@ End Class
 Public MustInherit Class LoadBuilderEntityFactory
     Public Property UseDataContext As Boolean
     Public Property KeyCanBeNull As Boolean
+
+    Friend MustOverride ReadOnly Property KeyDescriptors As List(Of BusinessEntityPropertyDescriptor)
+    Friend MustOverride Function CreateKey(values As Object()) As DataKey
+    Friend MustOverride Function CreateEntity() As Object
 End Class
 
-Public Class LoadBuilderEntityFactory(Of TKey As DataKey, TEntity)
+Public Class LoadBuilderEntityFactory(Of TKey As {DataKey, New}, TEntity)
     Inherits LoadBuilderEntityFactory
 
-    Friend ReadOnly Factory As Func(Of TEntity)
-    Friend ReadOnly KeyElements As New List(Of Tuple(Of BusinessEntityPropertyDescriptor, Action(Of TKey, Object)))
+    Private ReadOnly m_Factory As Func(Of TEntity)
+    Private ReadOnly m_KeyElements As New List(Of Tuple(Of BusinessEntityPropertyDescriptor, Action(Of TKey, Object)))
 
     Friend Sub New(factory As Func(Of TEntity), keyCanBeNull As Boolean)
-        Me.Factory = factory
+        m_Factory = factory
         Me.KeyCanBeNull = keyCanBeNull
     End Sub
 
     Public Function AddDataKeyElement(Of TValue)(descriptor As BusinessEntityPropertyDescriptor, setter As Action(Of TKey, TValue)) As LoadBuilderEntityFactory(Of TKey, TEntity)
-        KeyElements.Add(Tuple.Create(Of BusinessEntityPropertyDescriptor, Action(Of TKey, Object))(descriptor, Sub(k, v) setter(k, CType(v, TValue))))
+        m_KeyElements.Add(Tuple.Create(Of BusinessEntityPropertyDescriptor, Action(Of TKey, Object))(descriptor, Sub(k, v) setter(k, SqlHelper.ConvertTo(Of TValue)(v))))
         Return Me
+    End Function
+
+    Friend Overrides ReadOnly Property KeyDescriptors As List(Of BusinessEntityPropertyDescriptor)
+        Get
+            Return m_KeyElements.Select(Function(e) e.Item1).ToList()
+        End Get
+    End Property
+
+    Friend Overrides Function CreateKey(values As Object()) As DataKey
+        If values.Any(Function(v) v Is Nothing) AndAlso KeyCanBeNull Then Return Nothing
+        Dim key As New TKey
+        For i = 0 To m_KeyElements.Count - 1
+            m_KeyElements(i).Item2.Invoke(key, values(i))
+        Next
+        Return key
+    End Function
+
+    Friend Overrides Function CreateEntity() As Object
+        Return m_Factory()
     End Function
 End Class
 
 ''' <summary>
-''' Loads entities of one table: an aliased SELECT of the columns added, the join text and the
-''' where conditions, with each row made into an entity by the factory.
+''' Loads entities of one table: an aliased SELECT of the key and the columns added, the join
+''' text and the where conditions, each row made into an entity by the factory. With
+''' UseDataContext, a row whose key is already known refreshes that entity in place.
 ''' </summary>
 Public Class SqlLoadBuilderWithContext(Of T)
+    Private Shared ReadOnly s_DataContext As New Dictionary(Of DataKey, WeakReference)
+
     Public Property DatabaseTable As String
     Public ReadOnly Property DatabaseTableAlias As String = "t"
     Public Property DatabaseTableJoinQuery As String
     Public Property EndLoadData As Boolean = True
     Public Property QueryTimeout As Integer = 30
     Public ReadOnly Property WhereBuilder As New WhereBuilder
-    Friend m_Factory As LoadBuilderEntityFactory
-    Friend ReadOnly Columns As New List(Of Tuple(Of BusinessEntityPropertyDescriptor, Action(Of T, Object), Boolean))
+    Private m_Factory As LoadBuilderEntityFactory
+    Private ReadOnly m_Columns As New List(Of Tuple(Of BusinessEntityPropertyDescriptor, Action(Of T, Object)))
 
     Public Function GetAndSetEntityFactory(Of TKey As Structure)(factory As Func(Of T), KeyCanBeNull As Boolean) As LoadBuilderEntityFactory(Of DataKey(Of TKey), T)
         Dim result As New LoadBuilderEntityFactory(Of DataKey(Of TKey), T)(factory, KeyCanBeNull)
@@ -107,7 +202,7 @@ Public Class SqlLoadBuilderWithContext(Of T)
     End Function
 
     Public Function AddColumn(Of TValue)(descriptor As BusinessEntityPropertyDescriptor, setter As Action(Of T, TValue)) As SqlLoadBuilderWithContext(Of T)
-        Columns.Add(Tuple.Create(Of BusinessEntityPropertyDescriptor, Action(Of T, Object), Boolean)(descriptor, Sub(e, v) setter(e, CType(v, TValue)), False))
+        m_Columns.Add(Tuple.Create(Of BusinessEntityPropertyDescriptor, Action(Of T, Object))(descriptor, Sub(e, v) setter(e, SqlHelper.ConvertTo(Of TValue)(v))))
         Return Me
     End Function
 
@@ -117,11 +212,61 @@ Public Class SqlLoadBuilderWithContext(Of T)
 
     ''' <summary>The UTC value stored comes back as local time.</summary>
     Public Function AddUtcDateColumn(descriptor As BusinessEntityPropertyDescriptor, setter As Action(Of T, Date?)) As SqlLoadBuilderWithContext(Of T)
-        Columns.Add(Tuple.Create(Of BusinessEntityPropertyDescriptor, Action(Of T, Object), Boolean)(descriptor, Sub(e, v) setter(e, CType(v, Date?)), True))
-        Return Me
+        Return AddColumn(Of Date?)(descriptor, Sub(e, v) setter(e, If(v.HasValue, Date.SpecifyKind(v.Value, DateTimeKind.Utc).ToLocalTime(), v)))
     End Function
 
     Public Function Load(sqlConn As SqlConnection, Optional sqlTrans As SqlTransaction = Nothing) As List(Of T)
-        Throw New NotImplementedException("Loading entities: see the issue 'Entities load and save'.")
+        Dim keys = m_Factory.KeyDescriptors
+        Dim columns = keys.Concat(m_Columns.Select(Function(c) c.Item1)).Select(Function(d) $"{DatabaseTableAlias}.[{d.DatabaseColumnName}]")
+        Dim parameters As New List(Of Object)
+        Dim sql As New Text.StringBuilder($"SELECT {String.Join(", ", columns)} FROM [dbo].[{DatabaseTable}] {DatabaseTableAlias}")
+        If Not String.IsNullOrEmpty(DatabaseTableJoinQuery) Then sql.Append(" ").Append(DatabaseTableJoinQuery)
+        If WhereBuilder.Conditions.Count > 0 Then
+            sql.Append(" WHERE ").Append(String.Join(" AND ", WhereBuilder.Conditions.Select(Function(c)
+                                                                                            parameters.Add(SqlBuilder.ToDatabaseValue(c.Item3, False))
+                                                                                            Return $"{DatabaseTableAlias}.[{c.Item1.DatabaseColumnName}] {SqlBuilder.SqlOperator(c.Item2)} @p{parameters.Count - 1}"
+                                                                                        End Function)))
+        End If
+        If keys.Count > 0 Then sql.Append(" ORDER BY ").Append(String.Join(", ", keys.Select(Function(d) $"{DatabaseTableAlias}.[{d.DatabaseColumnName}]")))
+
+        Dim rows As New List(Of Object())
+        Using cmd As New SqlCommand(sql.ToString(), sqlConn, sqlTrans) With {.CommandTimeout = QueryTimeout}
+            For i = 0 To parameters.Count - 1
+                cmd.Parameters.AddWithValue("@p" & i, parameters(i))
+            Next
+            Using reader = cmd.ExecuteReader()
+                While reader.Read()
+                    rows.Add(Enumerable.Range(0, reader.FieldCount).Select(Function(i) If(reader.IsDBNull(i), Nothing, reader.GetValue(i))).ToArray())
+                End While
+            End Using
+        End Using
+
+        Dim result As New List(Of T)
+        For Each row In rows
+            Dim key = m_Factory.CreateKey(row.Take(keys.Count).ToArray())
+            Dim entity = FindOrCreate(key)
+            Dim businessEntity = TryCast(entity, BusinessEntityBase)
+            If businessEntity IsNot Nothing Then
+                businessEntity.m_IsLoading = True
+                businessEntity.DataKeyValue = key
+            End If
+            For i = 0 To m_Columns.Count - 1
+                m_Columns(i).Item2.Invoke(entity, row(keys.Count + i))
+            Next
+            If EndLoadData AndAlso TypeOf entity Is BusinessEntityBaseWithSavePattern Then DirectCast(CObj(entity), BusinessEntityBaseWithSavePattern).EndLoadEntity()
+            result.Add(entity)
+        Next
+        Return result
+    End Function
+
+    Private Function FindOrCreate(key As DataKey) As T
+        If Not m_Factory.UseDataContext OrElse key Is Nothing Then Return DirectCast(m_Factory.CreateEntity(), T)
+        SyncLock s_DataContext
+            Dim known As WeakReference = Nothing
+            If s_DataContext.TryGetValue(key, known) AndAlso known.Target IsNot Nothing Then Return DirectCast(known.Target, T)
+            Dim entity = DirectCast(m_Factory.CreateEntity(), T)
+            s_DataContext(key) = New WeakReference(entity)
+            Return entity
+        End SyncLock
     End Function
 End Class

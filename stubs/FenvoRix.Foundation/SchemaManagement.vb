@@ -2,14 +2,18 @@
 ' schema engine that runs versioned upgrade scripts as plain T-SQL. Called members only.
 Imports System.Data.SqlClient
 
-Friend Module SqlHelper
-    Public Function Scalar(sql As String, connection As SqlConnection, transaction As SqlTransaction, Optional parameters As IList(Of Object) = Nothing) As Object
+''' <summary>Runs SQL with values bound in order as @p0, @p1 ..., for the stand-ins.</summary>
+Public NotInheritable Class SqlHelper
+    Private Sub New()
+    End Sub
+
+    Public Shared Function Scalar(sql As String, connection As SqlConnection, transaction As SqlTransaction, Optional parameters As IList(Of Object) = Nothing) As Object
         Using cmd = CreateCommand(sql, connection, transaction, parameters)
             Return cmd.ExecuteScalar()
         End Using
     End Function
 
-    Public Function Exists(sql As String, connection As SqlConnection, transaction As SqlTransaction, Optional parameters As IList(Of Object) = Nothing) As Boolean
+    Public Shared Function Exists(sql As String, connection As SqlConnection, transaction As SqlTransaction, Optional parameters As IList(Of Object) = Nothing) As Boolean
         Using cmd = CreateCommand(sql, connection, transaction, parameters)
             Using reader = cmd.ExecuteReader()
                 Return reader.Read()
@@ -17,14 +21,13 @@ Friend Module SqlHelper
         End Using
     End Function
 
-    Public Function Execute(sql As String, connection As SqlConnection, transaction As SqlTransaction, Optional parameters As IList(Of Object) = Nothing) As Integer
+    Public Shared Function Execute(sql As String, connection As SqlConnection, transaction As SqlTransaction, Optional parameters As IList(Of Object) = Nothing) As Integer
         Using cmd = CreateCommand(sql, connection, transaction, parameters)
             Return cmd.ExecuteNonQuery()
         End Using
     End Function
 
-    ''' <summary>Values are bound in order as @p0, @p1 ...</summary>
-    Private Function CreateCommand(sql As String, connection As SqlConnection, transaction As SqlTransaction, parameters As IList(Of Object)) As SqlCommand
+    Private Shared Function CreateCommand(sql As String, connection As SqlConnection, transaction As SqlTransaction, parameters As IList(Of Object)) As SqlCommand
         Dim cmd As New SqlCommand(sql, connection, transaction)
         If parameters IsNot Nothing Then
             For i = 0 To parameters.Count - 1
@@ -35,7 +38,7 @@ Friend Module SqlHelper
     End Function
 
     ''' <summary>A database value as T; NULL gives Nothing.</summary>
-    Public Function ConvertTo(Of T)(value As Object) As T
+    Public Shared Function ConvertTo(Of T)(value As Object) As T
         If value Is Nothing OrElse value Is DBNull.Value Then Return Nothing
         Dim target = If(Nullable.GetUnderlyingType(GetType(T)), GetType(T))
         If target.IsEnum Then Return CType([Enum].ToObject(target, value), T)
@@ -43,7 +46,7 @@ Friend Module SqlHelper
         If TypeOf value Is IConvertible AndAlso target IsNot GetType(Guid) Then Return CType(Convert.ChangeType(value, target, Globalization.CultureInfo.InvariantCulture), T)
         Return CType(value, T)
     End Function
-End Module
+End Class
 
 ''' <summary>
 ''' Tells a database's schema version from the program's, and upgrades it by running each script
@@ -74,7 +77,7 @@ Public MustInherit Class DatabaseSchemaManagement
     End Function
 
     Protected Function [Select](Of T)(columnName As String, fromClause As String, sqlTransaction As SqlTransaction) As T
-        Return ConvertTo(Of T)(Scalar($"SELECT [{columnName}] {fromClause}", sqlTransaction.Connection, sqlTransaction))
+        Return SqlHelper.ConvertTo(Of T)(SqlHelper.Scalar($"SELECT [{columnName}] {fromClause}", sqlTransaction.Connection, sqlTransaction))
     End Function
 
     Public Function GetDatabaseSchemaVersionMatch(connection As SqlConnection) As DatabaseSchemaMismatchEnum
@@ -162,11 +165,11 @@ Public MustInherit Class CsSqlScriptV2
     End Function
 
     Protected Function [Select](Of T)(column As String, fromClause As String) As T
-        Return ConvertTo(Of T)(Scalar($"SELECT [{column}] {fromClause}", m_Connection, m_Transaction))
+        Return SqlHelper.ConvertTo(Of T)(SqlHelper.Scalar($"SELECT [{column}] {fromClause}", m_Connection, m_Transaction))
     End Function
 
     Protected Function SelectCount(tableName As String) As Integer
-        Return Convert.ToInt32(Scalar($"SELECT COUNT(*) FROM [{DefaultSchema}].[{tableName}]", m_Connection, m_Transaction))
+        Return Convert.ToInt32(SqlHelper.Scalar($"SELECT COUNT(*) FROM [{DefaultSchema}].[{tableName}]", m_Connection, m_Transaction))
     End Function
 
     Protected Sub OnPrint(text As String)
@@ -311,7 +314,7 @@ Public MustInherit Class CsSqlScriptV2
         End Function
 
         Public Function Where(column As String, op As Op, value As Object) As SqlRecordBuilder
-            m_Conditions.Add($"[{column}] {SqlOperator(op)} {AddParameter(value)}")
+            m_Conditions.Add($"[{column}] {SqlBuilder.SqlOperator(op)} {AddParameter(value)}")
             Return Me
         End Function
 
@@ -357,14 +360,6 @@ Public MustInherit Class CsSqlScriptV2
             script.IncrementActualChanges()
         End Sub
 
-        Private Shared Function SqlOperator(op As Op) As String
-            Select Case op
-                Case Op.NotEqual : Return "<>"
-                Case Op.LessThan : Return "<"
-                Case Op.GreaterThan : Return ">"
-                Case Else : Return "="
-            End Select
-        End Function
     End Class
 
     Public Class SqlTable
@@ -392,7 +387,7 @@ Public MustInherit Class CsSqlScriptV2
 
         Public ReadOnly Property Exists As Boolean
             Get
-                Return Scalar($"SELECT OBJECT_ID(N'{SchemaTableWithBrackets}', 'U')", Script.m_Connection, Script.m_Transaction) IsNot DBNull.Value
+                Return SqlHelper.Scalar($"SELECT OBJECT_ID(N'{SchemaTableWithBrackets}', 'U')", Script.m_Connection, Script.m_Transaction) IsNot DBNull.Value
             End Get
         End Property
 

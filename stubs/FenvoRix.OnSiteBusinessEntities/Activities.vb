@@ -20,8 +20,14 @@ Public Class StoredSearchFilter
     Public Property Identifier As String
     Public Property FilterValues As String
 
+    Public Property OwnerUserID As Guid
+
+    ''' <summary>The stored searches that the users given own.</summary>
     Public Shared Function Load(users As List(Of User), ownerType As FilterOwnerTypeEnum, loadOptions As StoredSearchFilterLoadOptions, sqlConn As SqlConnection, sqlTrans As SqlTransaction) As List(Of StoredSearchFilter)
-        Throw New NotImplementedException("Stored searches: see the issue 'Entities load and save'.")
+        Dim owners = New HashSet(Of Guid)(users.Select(Function(u) u.UserID))
+        Return OnSiteBusinessEntityBase.Query("SELECT [StoredSearchFilterID], [OwnerUserID], [Name], [Identifier], [FilterValues] FROM [dbo].[StoredSearchFilter]",
+                                              Function(r) New StoredSearchFilter With {.StoredSearchFilterID = r.GetGuid(0), .OwnerUserID = r.GetGuid(1), .Name = r.GetString(2), .Identifier = r.GetString(3), .FilterValues = TryCast(r(4), String)},
+                                              sqlConn, sqlTrans).Where(Function(f) owners.Contains(f.OwnerUserID)).ToList()
     End Function
 End Class
 

@@ -30,6 +30,34 @@ Public Class OnSiteBusinessEntityBase
     Inherits BusinessEntityBaseWithSavePattern
 
     Public Shared ReadOnly Property Connectivity As New OnSiteConnectivity
+
+    ''' <summary>Creates the stand-in's companion tables (CompanionSchema.sql) in an empty database.</summary>
+    Public Shared Sub CreateCompanionSchema(sqlConn As SqlConnection)
+        Using reader As New IO.StreamReader(GetType(OnSiteBusinessEntityBase).Assembly.GetManifestResourceStream("CompanionSchema.sql"))
+            For Each statement In reader.ReadToEnd().Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).Where(Function(l) Not l.StartsWith("--"))
+                SqlHelper.Execute(statement, sqlConn, Nothing)
+            Next
+        End Using
+    End Sub
+
+    ''' <summary>The rows of a companion query, over a connection of its own.</summary>
+    Friend Shared Function Query(Of T)(sql As String, read As Func(Of IDataRecord, T), Optional sqlConn As SqlConnection = Nothing, Optional sqlTrans As SqlTransaction = Nothing) As List(Of T)
+        If sqlConn Is Nothing Then
+            Using connection = Connectivity.GetSqlConnection()
+                connection.Open()
+                Return Query(sql, read, connection)
+            End Using
+        End If
+        Dim result As New List(Of T)
+        Using cmd As New SqlCommand(sql, sqlConn, sqlTrans)
+            Using reader = cmd.ExecuteReader()
+                While reader.Read()
+                    result.Add(read(reader))
+                End While
+            End Using
+        End Using
+        Return result
+    End Function
 End Class
 
 Public Class OnSiteBusinessEntityBaseWithSavePattern
@@ -50,10 +78,11 @@ Public Class User
     Public Property FullName As String
     Public Property WorkEmail As String
 
-    ''' <summary>Every user of the companion database.</summary>
+    ''' <summary>Every user of the companion database, read afresh.</summary>
     Public Shared ReadOnly Property AllUsers As IEnumerable(Of User)
         Get
-            Throw New NotImplementedException("Users: see the issue 'Entities load and save'.")
+            Return OnSiteBusinessEntityBase.Query("SELECT [UserID], [FullName], [WorkEmail] FROM [dbo].[User]",
+                                                  Function(r) New User With {.UserID = r.GetGuid(0), .FullName = TryCast(r(1), String), .WorkEmail = TryCast(r(2), String)})
         End Get
     End Property
 End Class
@@ -73,7 +102,10 @@ Public Enum BusinessDomainPropertyDataTypeEnum
     TextValue
 End Enum
 
-''' <summary>An OnSite Companion option code with its named text properties.</summary>
+''' <summary>
+''' An OnSite Companion option code. Its named text properties live beside the service
+''' database's codes, in CodeProperty.
+''' </summary>
 Public Class Code
     Inherits OnSiteBusinessEntityBaseWithSavePattern
 
@@ -84,8 +116,20 @@ Public Class Code
 
     Public Property DomainNumber As Integer
     Public Property CodeNumber As Integer
-    Public Property Date1 As Date?
+    Public Property Name As String
     Public ReadOnly Property Properties As New Dictionary(Of PropertyNames, String)
+    Public Shared ReadOnly Date1Descriptor As New BusinessEntityPropertyDescriptor("Date1", SqlDbType.DateTime)
+    Private m_Date1 As Date?
+
+    Public Property Date1 As Date?
+        Get
+            Return m_Date1
+        End Get
+        Set(value As Date?)
+            m_Date1 = value
+            OnPropertyChanged(Date1Descriptor)
+        End Set
+    End Property
 
     Public Function Save(sqlConn As SqlConnection, sqlTrans As SqlTransaction) As Integer
         Throw New NotImplementedException("Companion codes: see the issue 'Service provider override expiry and document metadata caching'.")
@@ -96,21 +140,53 @@ Public NotInheritable Class BusinessEntityOptions
     Private Sub New()
     End Sub
 
+    ''' <summary>The option code with its property values, read from the OnSite Service database.</summary>
     Public Shared Function GetOptionsCode(situationAwareServiceProvider As IServiceProvider, domain As Integer, code As Integer) As Code
-        Throw New NotImplementedException("Option codes: see the issue 'Entities load and save'.")
+        Using connection = OnSiteBusinessEntityBase.Connectivity.OnSiteService.GetSqlConnection()
+            connection.Open()
+            Dim name = SqlHelper.Scalar("SELECT [Name] FROM [dbo].[Code] WHERE [DomainNumber] = @p0 AND [CodeNumber] = @p1", connection, Nothing, New Object() {domain, code})
+            If name Is Nothing Then Return Nothing
+            Dim result As New Code With {.DomainNumber = domain, .CodeNumber = code, .Name = CStr(name)}
+            If OptionCodeStore.PropertyTableExists(connection, Nothing) Then
+                Using cmd As New SqlCommand("SELECT [PropertyName], [Value] FROM [dbo].[CodeProperty] WHERE [DomainNumber] = @p0 AND [CodeNumber] = @p1", connection)
+                    cmd.Parameters.AddWithValue("@p0", domain)
+                    cmd.Parameters.AddWithValue("@p1", code)
+                    Using reader = cmd.ExecuteReader()
+                        While reader.Read()
+                            result.Properties([Enum].Parse(GetType(Code.PropertyNames), reader.GetString(0))) = TryCast(reader(1), String)
+                        End While
+                    End Using
+                End Using
+            End If
+            Return result
+        End Using
     End Function
 End Class
 
-''' <summary>Ensures that an option code and its properties exist in the service database.</summary>
+''' <summary>Ensures that an option code and its named properties exist in the service database.</summary>
 Public Module OptionCodeStore
+    Friend Function PropertyTableExists(sqlConn As SqlConnection, sqlTrans As SqlTransaction) As Boolean
+        Return SqlHelper.Scalar("SELECT OBJECT_ID(N'[dbo].[CodeProperty]', 'U')", sqlConn, sqlTrans) IsNot DBNull.Value
+    End Function
+
     Public Sub EnsureOptionCodeExists(serviceSqlConn As SqlConnection, situationAwareServiceProvider As IServiceProvider, domain As Integer, code As Integer, name As String, serviceSqlTrans As SqlTransaction)
-        Throw New NotImplementedException("Option codes: see the issue 'Entities load and save'.")
+        Dim key = New Object() {domain, code, name}
+        If SqlHelper.Exists("SELECT NULL FROM [dbo].[Code] WHERE [DomainNumber] = @p0 AND [CodeNumber] = @p1", serviceSqlConn, serviceSqlTrans, key) Then Return
+        SqlHelper.Execute("INSERT INTO [dbo].[Code] ([DomainNumber], [CodeNumber], [Name]) VALUES (@p0, @p1, @p2)", serviceSqlConn, serviceSqlTrans, key)
     End Sub
 
     Public Sub EnsureOptionCodePropertyExists(serviceSqlConn As SqlConnection, situationAwareServiceProvider As IServiceProvider, domain As Integer, code As Integer,
                                               propertyName As Code.PropertyNames, name As String, description As String, defaultValue As String,
                                               dataType As BusinessDomainPropertyDataTypeEnum, serviceSqlTrans As SqlTransaction)
-        Throw New NotImplementedException("Option codes: see the issue 'Entities load and save'.")
+        If Not PropertyTableExists(serviceSqlConn, serviceSqlTrans) Then
+            SqlHelper.Execute("CREATE TABLE [dbo].[CodeProperty] ([DomainNumber] int NOT NULL, [CodeNumber] int NOT NULL, [PropertyName] nvarchar(50) NOT NULL, [Name] nvarchar(100) NOT NULL, " &
+                              "[Description] nvarchar(max) NULL, [DataType] int NOT NULL, [Value] nvarchar(max) NULL, CONSTRAINT [PK_CodeProperty] PRIMARY KEY ([DomainNumber], [CodeNumber], [PropertyName]))",
+                              serviceSqlConn, serviceSqlTrans)
+        End If
+        Dim values = New Object() {domain, code, propertyName.ToString(), name, description, CInt(dataType), defaultValue}
+        If SqlHelper.Exists("SELECT NULL FROM [dbo].[CodeProperty] WHERE [DomainNumber] = @p0 AND [CodeNumber] = @p1 AND [PropertyName] = @p2", serviceSqlConn, serviceSqlTrans, values) Then Return
+        SqlHelper.Execute("INSERT INTO [dbo].[CodeProperty] ([DomainNumber], [CodeNumber], [PropertyName], [Name], [Description], [DataType], [Value]) VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6)",
+                          serviceSqlConn, serviceSqlTrans, values)
     End Sub
 End Module
 

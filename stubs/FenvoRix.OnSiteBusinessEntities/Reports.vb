@@ -60,9 +60,10 @@ Public Class ExecutiveReport
     Public Property Name As String
     Public Property ReportType As ReportTypeEnum
 
-    ''' <summary>Every executive report of the companion database.</summary>
+    ''' <summary>Every executive report of the companion database; all are workflow reports here.</summary>
     Public Shared Function Load() As List(Of ExecutiveReport)
-        Throw New NotImplementedException("Executive reports: see the issue 'Entities load and save'.")
+        Return OnSiteBusinessEntityBase.Query(Of ExecutiveReport)("SELECT [ReportID], [Name], [ReportType] FROM [dbo].[ExecutiveReport]",
+                                                                  Function(r) New ExecutiveWorkflowReport With {.ReportID = r.GetGuid(0), .Name = r.GetString(1), .ReportType = CType(r.GetInt32(2), ReportTypeEnum)})
     End Function
 End Class
 

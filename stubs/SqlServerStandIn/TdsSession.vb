@@ -243,7 +243,7 @@ Friend Class TdsSession
             Try
                 RunStatement(statement, parameters, w, doneToken)
             Catch ex As PostgresException
-                errorMessage = ex.MessageText & If(ex.Detail Is Nothing, "", " " & ex.Detail)
+                errorMessage = ex.MessageText
                 errorNumber = TdsValues.GetErrorNumber(ex.SqlState)
                 Exit For
             Catch ex As Exception When TypeOf ex Is NpgsqlException OrElse TypeOf ex Is InvalidOperationException OrElse TypeOf ex Is FormatException
