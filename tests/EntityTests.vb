@@ -66,6 +66,32 @@ Public Class OptionCodeTests
     End Sub
 End Class
 
+''' <summary>Reads the email options in an application domain whose config names no service connection.</summary>
+Public Class OfflineOptionsProbe
+    Inherits MarshalByRefObject
+
+    Public Function DescribeEmailOptions() As String
+        Dim options = OnSiteServiceBusinessEntityBase.Options()
+        Dim code = options.EmailOptionsCode
+        Return $"{code.DomainNumber},{code.CodeNumber},{options.SmtpDetails.Host Is Nothing},{options.SmtpDetails.PortNumber},{code Is options.EmailOptionsCode}"
+    End Function
+End Class
+
+Public Class OfflineOptionCodeTests
+    <Fact>
+    Public Sub DummyCodesStandInWhileTheServiceConnectionIsNotConfigured()
+        Dim config = IO.Path.GetTempFileName()
+        IO.File.WriteAllText(config, "<configuration />")
+        Dim domain = AppDomain.CreateDomain("offline", Nothing, New AppDomainSetup With {.ApplicationBase = AppDomain.CurrentDomain.BaseDirectory, .ConfigurationFile = config})
+        Try
+            Dim probe = DirectCast(domain.CreateInstanceAndUnwrap(GetType(OfflineOptionsProbe).Assembly.FullName, GetType(OfflineOptionsProbe).FullName), OfflineOptionsProbe)
+            Assert.Equal("0,2,True,25,True", probe.DescribeEmailOptions())
+        Finally
+            AppDomain.Unload(domain)
+        End Try
+    End Sub
+End Class
+
 Public Class InstanceAndProcessorStateTests
     <Fact>
     Public Sub InstancesLoadAndSave()

@@ -18,6 +18,22 @@ Public Module TestDatabase
                                                           Return connectionString
                                                       End Function)
 
+    Private ReadOnly s_Companion As New Lazy(Of String)(Function()
+                                                            Dim connectionString = Recreate(New SqlConnectionStringBuilder(ConfigurationManager.ConnectionStrings("OnSite Connection").ConnectionString).InitialCatalog)
+                                                            Using connection As New SqlConnection(connectionString)
+                                                                connection.Open()
+                                                                OnSiteBusinessEntities.OnSiteBusinessEntityBase.CreateCompanionSchema(connection)
+                                                            End Using
+                                                            Return connectionString
+                                                        End Function)
+
+    ''' <summary>The companion database of App.config, with the stand-in's companion tables.</summary>
+    Public ReadOnly Property CompanionConnectionString As String
+        Get
+            Return s_Companion.Value
+        End Get
+    End Property
+
     ''' <summary>The upgraded service database of App.config.</summary>
     Public ReadOnly Property ServiceConnectionString As String
         Get
