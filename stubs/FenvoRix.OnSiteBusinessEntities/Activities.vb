@@ -35,21 +35,26 @@ Public Class Contact
     Public Property ContactID As Guid
     Public Property Name As String
     Public Property Address As String
+
+    Friend Shared Function LoadOfType(Of T As {Contact, New})(contactType As Integer, sqlConn As SqlConnection, sqlTrans As SqlTransaction) As List(Of T)
+        Return OnSiteBusinessEntityBase.Query($"SELECT [ContactID], [Name], [Address] FROM [dbo].[Contact] WHERE [ContactType] = {contactType} ORDER BY [Name]",
+                                              Function(r) New T With {.ContactID = r.GetGuid(0), .Name = r.GetString(1), .Address = TryCast(r(2), String)}, sqlConn, sqlTrans)
+    End Function
 End Class
 
 Public Class Client
     Inherits Contact
 
     Public Shared Function Load(clientLoadOptions As Object, sqlConn As SqlConnection, sqlTrans As SqlTransaction) As List(Of Client)
-        Throw New NotImplementedException("Clients: see the issue 'Report emailer'.")
+        Return LoadOfType(Of Client)(0, sqlConn, sqlTrans)
     End Function
 End Class
 
 Public Class Person
     Inherits Contact
 
-    Public Shared Function Load(Of T As Person)(personLoadOptions As Object, sqlConn As SqlConnection, sqlTrans As SqlTransaction) As List(Of T)
-        Throw New NotImplementedException("People: see the issue 'Report emailer'.")
+    Public Shared Function Load(Of T As {Person, New})(personLoadOptions As Object, sqlConn As SqlConnection, sqlTrans As SqlTransaction) As List(Of T)
+        Return LoadOfType(Of T)(1, sqlConn, sqlTrans)
     End Function
 End Class
 
@@ -96,40 +101,106 @@ End Class
 
 ''' <summary>The activities of one job or contact that an activity search keeps.</summary>
 Public Class CombinedDisplayActivityGroup
+    Private ReadOnly m_OwnerID As Guid
+    Private ReadOnly m_Filter As ActivitySearchFilterState.ActivityFilter
+    Private ReadOnly m_Describe As Action(Of CombinedDisplayActivity)
+    Private m_Activities As List(Of CombinedDisplayActivity)
+
     Public Sub New(job As Job, loadOptions As ActivitySearchFilterState.ActivitySearchFilterLoadOptions)
-        Throw New NotImplementedException("Activities: see the issue 'Report emailer'.")
+        Me.New(job.WorkflowID, DirectCast(loadOptions.JobLoadOptions, ActivitySearchFilterState.ActivityFilter),
+               Sub(a)
+                   a.ContractNo = job.ContractNo
+                   a.EntityName = job.Name
+                   a.SingleLineAddress = job.Address
+               End Sub)
     End Sub
 
     Public Sub New(contact As Contact, loadOptions As ActivitySearchFilterState.ActivitySearchFilterLoadOptions)
-        Throw New NotImplementedException("Activities: see the issue 'Report emailer'.")
+        Me.New(contact.ContactID, DirectCast(If(TypeOf contact Is Person, loadOptions.PersonLoadOptions, loadOptions.ClientLoadOptions), ActivitySearchFilterState.ActivityFilter),
+               Sub(a)
+                   a.EntityName = contact.Name
+                   a.SingleLineAddress = contact.Address
+               End Sub)
     End Sub
 
+    Private Sub New(ownerID As Guid, filter As ActivitySearchFilterState.ActivityFilter, describe As Action(Of CombinedDisplayActivity))
+        m_OwnerID = ownerID
+        m_Filter = filter
+        m_Describe = describe
+    End Sub
+
+    ''' <summary>The owner's activities that pass the search, read on first use.</summary>
     Public ReadOnly Property GetDynamicActivities As IEnumerable(Of CombinedDisplayActivity)
         Get
-            Throw New NotImplementedException("Activities: see the issue 'Report emailer'.")
+            If m_Activities Is Nothing Then
+                m_Activities = OnSiteBusinessEntityBase.Query(
+                    $"SELECT [ActivityType], [Description], [BookedStart], [ForecastedStart], [Start], [ForecastedCompletion], [BookedCompletion], [Completion], [ServiceProvider], [AheadBehind], [UserName], [DefectDetail], [DefectAction], [DefectLocation], [DefectCategory] FROM [dbo].[Activity] WHERE [OwnerID] = '{m_OwnerID}' ORDER BY [BookedStart]",
+                    Function(r)
+                        Dim value = Function(i As Integer) If(r.IsDBNull(i), Nothing, r.GetValue(i))
+                        Dim activity As New CombinedDisplayActivity With {.ActivityType = r.GetString(0), .Description = value(1), .BookedStart = value(2), .ForecastedStart = value(3), .Start = value(4),
+                            .ForecastedCompletion = value(5), .BookedCompletion = value(6), .Completion = value(7), .ServiceProvider = value(8), .AheadBehind = value(9), .User = value(10),
+                            .DefectDetail = value(11), .DefectAction = value(12), .DefectLocation = value(13), .DefectCategory = value(14)}
+                        m_Describe(activity)
+                        Return activity
+                    End Function).Where(AddressOf m_Filter.Matches).ToList()
+            End If
+            Return m_Activities
         End Get
     End Property
+
+    Public Overrides Function Equals(obj As Object) As Boolean
+        Dim other = TryCast(obj, CombinedDisplayActivityGroup)
+        Return other IsNot Nothing AndAlso other.m_OwnerID = m_OwnerID
+    End Function
+
+    Public Overrides Function GetHashCode() As Integer
+        Return m_OwnerID.GetHashCode()
+    End Function
 End Class
 
-''' <summary>The values of an activity search, restored from a stored search filter.</summary>
+''' <summary>
+''' The values of an activity search, restored from a stored search filter. FilterValues holds
+''' "Key=Value" pairs separated by ";": Include (any of Jobs, Clients, People; all when absent),
+''' ActivityType and User.
+''' </summary>
 Public Class ActivitySearchFilterState
+    ''' <summary>Keeps the activities of the type and user searched for.</summary>
+    Public Class ActivityFilter
+        Public Property ActivityType As String
+        Public Property User As String
+
+        Public Function Matches(activity As CombinedDisplayActivity) As Boolean
+            Return (String.IsNullOrEmpty(ActivityType) OrElse String.Equals(ActivityType, activity.ActivityType, StringComparison.OrdinalIgnoreCase)) AndAlso
+                   (String.IsNullOrEmpty(User) OrElse String.Equals(User, activity.User, StringComparison.OrdinalIgnoreCase))
+        End Function
+    End Class
+
     Public Class ActivitySearchFilterLoadOptions
         Public Property JobLoadOptions As Object
         Public Property ClientLoadOptions As Object
         Public Property PersonLoadOptions As Object
     End Class
 
+    Private m_Values As Dictionary(Of String, String)
+    Private m_IsInitialized As Boolean
+
     Public Sub Initialize(sqlConn As SqlConnection, sqlTrans As SqlTransaction)
-        Throw New NotImplementedException("Activity searches: see the issue 'Report emailer'.")
+        m_IsInitialized = sqlConn.State = ConnectionState.Open
     End Sub
 
     Public Sub RestoreValues(storedSearchFilter As StoredSearchFilter)
-        Throw New NotImplementedException("Activity searches: see the issue 'Report emailer'.")
+        If Not m_IsInitialized Then Throw New InvalidOperationException("The activity search is not initialised.")
+        m_Values = If(storedSearchFilter.FilterValues, "").Split(";"c).Select(Function(p) p.Split({"="c}, 2)).Where(Function(p) p.Length = 2).
+                   ToDictionary(Function(p) p(0).Trim(), Function(p) p(1).Trim(), StringComparer.OrdinalIgnoreCase)
     End Sub
 
     Public ReadOnly Property GetActivitySearchFilterLoadOptions As ActivitySearchFilterLoadOptions
         Get
-            Throw New NotImplementedException("Activity searches: see the issue 'Report emailer'.")
+            Dim value = Function(key As String) If(m_Values.ContainsKey(key), m_Values(key), Nothing)
+            Dim include = If(value("Include"), "Jobs,Clients,People").Split(","c).Select(Function(i) i.Trim()).ToList()
+            Dim filter As New ActivityFilter With {.ActivityType = value("ActivityType"), .User = value("User")}
+            Dim pick = Function(name As String) If(include.Contains(name, StringComparer.OrdinalIgnoreCase), filter, Nothing)
+            Return New ActivitySearchFilterLoadOptions With {.JobLoadOptions = pick("Jobs"), .ClientLoadOptions = pick("Clients"), .PersonLoadOptions = pick("People")}
         End Get
     End Property
 End Class
