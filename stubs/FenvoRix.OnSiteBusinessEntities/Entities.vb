@@ -131,8 +131,42 @@ Public Class Code
         End Set
     End Property
 
+    Public Shared ReadOnly DomainNumberDescriptor As New BusinessEntityPropertyDescriptor("DomainNumber", SqlDbType.Int)
+    Public Shared ReadOnly CodeNumberDescriptor As New BusinessEntityPropertyDescriptor("CodeNumber", SqlDbType.Int)
+    Public Shared ReadOnly NameDescriptor As New BusinessEntityPropertyDescriptor("Name", SqlDbType.NVarChar)
+
+    ''' <summary>The companion code of that domain and number, or Nothing.</summary>
+    Public Shared Function Load(domainNumber As Integer, codeNumber As Integer, sqlConn As SqlConnection, Optional sqlTrans As SqlTransaction = Nothing) As Code
+        Dim builder = GetLoadBuilder(Of Code)()
+        builder.DatabaseTable = "Code"
+        builder.GetAndSetEntityFactory(Of Integer, Integer)(Function() New Code, False).
+            AddDataKeyElement(Of Integer)(DomainNumberDescriptor, Sub(k, v) k.Element1 = v).AddDataKeyElement(Of Integer)(CodeNumberDescriptor, Sub(k, v) k.Element2 = v)
+        builder.AddColumn(Of Integer)(DomainNumberDescriptor, Sub(c, v) c.DomainNumber = v)
+        builder.AddColumn(Of Integer)(CodeNumberDescriptor, Sub(c, v) c.CodeNumber = v)
+        builder.AddColumn(Of String)(NameDescriptor, Sub(c, v) c.Name = v)
+        builder.AddColumn(Of Date?)(Date1Descriptor, Sub(c, v) c.m_Date1 = v)
+        builder.WhereBuilder.Where(DomainNumberDescriptor, Op.Equals, domainNumber).Where(CodeNumberDescriptor, Op.Equals, codeNumber)
+        Return builder.Load(sqlConn, sqlTrans).FirstOrDefault()
+    End Function
+
+    Protected Overrides ReadOnly Property DatabaseTableName As String
+        Get
+            Return "Code"
+        End Get
+    End Property
+
+    Protected Overrides Function GetSaveBuilder() As SqlBuilder
+        Dim builder = MyBase.GetSaveBuilder()
+        builder.AddColumn(DomainNumberDescriptor, DomainNumber).IsPrimaryKeyColumn = True
+        builder.AddColumn(CodeNumberDescriptor, CodeNumber).IsPrimaryKeyColumn = True
+        builder.AddColumn(NameDescriptor, Name)
+        builder.AddColumn(Date1Descriptor, Date1)
+        Return builder
+    End Function
+
+    ''' <summary>Inserts a new code or updates a changed one; EndSaveEntity accepts the save.</summary>
     Public Function Save(sqlConn As SqlConnection, sqlTrans As SqlTransaction) As Integer
-        Throw New NotImplementedException("Companion codes: see the issue 'Service provider override expiry and document metadata caching'.")
+        Return SaveEntity(sqlConn, sqlTrans)
     End Function
 End Class
 
