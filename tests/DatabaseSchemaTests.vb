@@ -2,6 +2,8 @@ Imports System.Data.SqlClient
 Imports FenvoRix.Foundation
 
 Public Class DatabaseSchemaTests
+    Inherits DatabaseTests
+
     <Fact>
     Public Sub NewDatabaseUpgradedToEightHoldsWhatTheScriptsDefine()
         Using connection = Open(Recreate("OnSiteServiceSchemaTests"))
@@ -37,7 +39,6 @@ Public Class DatabaseSchemaTests
 
     <Fact>
     Public Sub VersionMatchTellsCurrentOlderAndNewerDatabasesApart()
-        Dim unused = ServiceConnectionString
         Assert.Equal(DatabaseSchemaManagement.DatabaseSchemaMismatchEnum.Match, OnSiteServiceBusinessEntityBase.Connectivity.DoOnSiteServiceDatabaseAndProgramVersionMatch())
         Using connection = Open(Recreate("OnSiteServiceVersionTests"))
             Dim schema = OnSiteServiceDatabaseSchemaManagement.Instance()

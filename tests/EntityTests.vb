@@ -3,8 +3,9 @@ Imports FenvoRix.Foundation
 Imports FenvoRix.OnSiteBusinessEntities
 
 Public Class OptionCodeTests
+    Inherits DatabaseTests
+
     Private Shared Function Options() As OnSiteServiceBusinessEntityBase.OnSiteServiceBusinessEntityBaseOptions
-        Dim unused = ServiceConnectionString
         Return OnSiteServiceBusinessEntityBase.Options()
     End Function
 
@@ -93,6 +94,8 @@ Public Class OfflineOptionCodeTests
 End Class
 
 Public Class InstanceAndProcessorStateTests
+    Inherits DatabaseTests
+
     <Fact>
     Public Sub InstancesLoadAndSave()
         Using connection = Open(ServiceConnectionString)

@@ -4,6 +4,8 @@ Imports FenvoRix.OnSiteBusinessEntities
 Imports OfficeOpenXml
 
 Public Class ReportEmailerTests
+    Inherits DatabaseTests
+
     Private ReadOnly m_Ann As New User With {.UserID = Guid.NewGuid(), .FullName = "Ann Archer", .WorkEmail = "ann@example.com"}
     Private ReadOnly m_Jobs As New ExecutiveWorkflowReport With {.ReportID = Guid.NewGuid(), .Name = "Open Jobs", .ReportType = ExecutiveReport.ReportTypeEnum.Job}
     Private ReadOnly m_Variations As New ExecutiveWorkflowReport With {.ReportID = Guid.NewGuid(), .Name = "Variations", .ReportType = ExecutiveReport.ReportTypeEnum.JobVariation}

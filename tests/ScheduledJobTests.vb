@@ -5,6 +5,8 @@ Imports MediatR
 Imports Microsoft.Extensions.DependencyInjection
 
 Public Class ServiceProviderOverrideTests
+    Inherits DatabaseTests
+
     Private ReadOnly m_Expired As Guid = Guid.NewGuid()
 
     Public Sub New()
@@ -77,6 +79,8 @@ Public Class IterationLogResult
 End Class
 
 Public Class DocumentMetaDataCachingTests
+    Inherits DatabaseTests
+
     Private ReadOnly m_Folder As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())).FullName
     Private ReadOnly m_Missing As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())
 

@@ -3,6 +3,8 @@ Imports FenvoRix.Foundation
 Imports FenvoRix.OnSiteBusinessEntities
 
 Public Class ScheduledReportTaskTests
+    Inherits DatabaseTests
+
     Private ReadOnly m_Ann As New User With {.UserID = Guid.NewGuid(), .FullName = "Ann Archer", .WorkEmail = "ann@example.com"}
     Private ReadOnly m_Bob As New User With {.UserID = Guid.NewGuid(), .FullName = "Bob Baker", .WorkEmail = "bob@example.com"}
     Private ReadOnly m_Report As New ExecutiveWorkflowReport With {.ReportID = Guid.NewGuid(), .Name = "Open Jobs", .ReportType = ExecutiveReport.ReportTypeEnum.Job}
@@ -140,7 +142,6 @@ Public Class ScheduledReportTaskTests
     End Sub
 
     Private Shared Function LoadUsers() As List(Of User)
-        Dim unused = CompanionConnectionString
         Return User.AllUsers.ToList()
     End Function
 End Class

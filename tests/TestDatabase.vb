@@ -4,6 +4,16 @@ Imports System.Data.SqlClient
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
+''' Tests that reach the databases through the configured connectivity: the run's databases are
+''' made before any test of the class opens a connection, so none is dropped under a pooled session.
+''' </summary>
+Public MustInherit Class DatabaseTests
+    Protected Sub New()
+        Dim unused = ServiceConnectionString & CompanionConnectionString
+    End Sub
+End Class
+
+''' <summary>
 ''' The databases of a test run on the SQL Server stand-in: the service database named in
 ''' App.config, made anew and upgraded once per run, and spare databases made on demand.
 ''' </summary>

@@ -49,6 +49,9 @@ Friend Class TdsSession
                 End Select
             Loop
         Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is SocketException OrElse TypeOf ex Is ObjectDisposedException
+        Catch ex As Exception
+            ' A session that fails ends alone; the listener goes on serving the others.
+            Console.Error.WriteLine($"stand-in session ended: {ex.Message}")
         Finally
             m_Transaction?.Dispose()
             m_Connection?.Dispose()
