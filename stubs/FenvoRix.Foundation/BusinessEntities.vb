@@ -235,6 +235,22 @@ Public MustInherit Class BusinessEntityBase
         RaiseEvent PropertyChanged(Me, New ComponentModel.PropertyChangedEventArgs(descriptor.Name))
     End Sub
 
+    Private ReadOnly m_Values As New Dictionary(Of BusinessEntityPropertyDescriptor, Object)
+
+    ''' <summary>A value kept by descriptor, for entities whose properties share one store.</summary>
+    Friend Function GetValue(Of TValue)(descriptor As BusinessEntityPropertyDescriptor) As TValue
+        Dim value As Object = Nothing
+        Return If(m_Values.TryGetValue(descriptor, value), CType(value, TValue), Nothing)
+    End Function
+
+    Friend Sub SetValue(descriptor As BusinessEntityPropertyDescriptor, value As Object)
+        Dim current As Object = Nothing
+        m_Values.TryGetValue(descriptor, current)
+        If Object.Equals(current, value) Then Return
+        m_Values(descriptor) = value
+        OnPropertyChanged(descriptor)
+    End Sub
+
     Protected Sub OnEntityChanged()
         RaiseEvent EntityChanged(Me, EventArgs.Empty)
     End Sub

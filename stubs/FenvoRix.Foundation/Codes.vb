@@ -81,22 +81,6 @@ Public Class CodeBase
     Public Shared ReadOnly AuditDate2Descriptor As BusinessEntityPropertyDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of CodeBase, Date?)(Function(c) c.AuditDate2)
     Public Shared ReadOnly AuditDate3Descriptor As BusinessEntityPropertyDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of CodeBase, Date?)(Function(c) c.AuditDate3)
 
-    Private ReadOnly m_Values As New Dictionary(Of String, Object)
-
-    Private Function GetValue(Of TValue)(descriptor As BusinessEntityPropertyDescriptor) As TValue
-        Dim value As Object = Nothing
-        If m_Values.TryGetValue(descriptor.Name, value) Then Return CType(value, TValue)
-        Return Nothing
-    End Function
-
-    Private Sub SetValue(descriptor As BusinessEntityPropertyDescriptor, value As Object)
-        Dim current As Object = Nothing
-        m_Values.TryGetValue(descriptor.Name, current)
-        If Object.Equals(current, value) Then Return
-        m_Values(descriptor.Name) = value
-        OnPropertyChanged(descriptor)
-    End Sub
-
     <BusinessEntityPropertyDescriptor(SqlDbType.Int, IsNullable:=False)>
     Public Property DomainNumber As Integer
         Get

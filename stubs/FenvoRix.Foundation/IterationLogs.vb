@@ -119,21 +119,6 @@ Public Class CsServiceIterationProcessorState
     Public Shared ReadOnly LastCompletedUTCDescriptor As BusinessEntityPropertyDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of CsServiceIterationProcessorState, Date?)(Function(s) s.LastCompletedUTC)
     Public Shared ReadOnly LastDurationDescriptor As BusinessEntityPropertyDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of CsServiceIterationProcessorState, Integer?)(Function(s) s.LastDuration)
 
-    Private ReadOnly m_Values As New Dictionary(Of BusinessEntityPropertyDescriptor, Object)
-
-    Private Function GetValue(Of TValue)(descriptor As BusinessEntityPropertyDescriptor) As TValue
-        Dim value As Object = Nothing
-        Return If(m_Values.TryGetValue(descriptor, value), CType(value, TValue), Nothing)
-    End Function
-
-    Private Sub SetValue(descriptor As BusinessEntityPropertyDescriptor, value As Object)
-        Dim current As Object = Nothing
-        m_Values.TryGetValue(descriptor, current)
-        If Object.Equals(current, value) Then Return
-        m_Values(descriptor) = value
-        OnPropertyChanged(descriptor)
-    End Sub
-
     Public ReadOnly Property ID As Integer
         Get
             Return If(IsDataKeyInitialised(), GetDataKey(Of Integer)().Element1.GetValueOrDefault(), 0)
@@ -215,7 +200,7 @@ Public Class CsServiceIterationProcessorState
     Public Shared Shadows Function GetLoadBuilder(Of T As CsServiceIterationProcessorState)() As SqlLoadBuilderWithContext(Of T)
         Dim builder = BusinessEntityBaseWithSavePattern.GetLoadBuilder(Of T)()
         For Each descriptor In StateDescriptors
-            builder.AddColumn(Of Object)(descriptor, Sub(s, v) s.m_Values(descriptor) = v)
+            builder.AddColumn(Of Object)(descriptor, Sub(s, v) s.SetValue(descriptor, v))
         Next
         Return builder
     End Function
