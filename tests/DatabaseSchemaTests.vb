@@ -43,6 +43,7 @@ Public Class DatabaseSchemaTests
         Using connection = Open(Recreate("OnSiteServiceVersionTests"))
             Dim schema = OnSiteServiceDatabaseSchemaManagement.Instance()
             Assert.Equal(DatabaseSchemaManagement.DatabaseSchemaMismatchEnum.DatabaseOlderThanProgram, schema.GetDatabaseSchemaVersionMatch(connection))
+            Assert.Null(InstanceServiceIterationProcessorState.Load(connection))
             schema.UpgradeDatabase(connection)
             Execute(connection, "UPDATE VersionInformation SET DatabaseVersion = 9")
             Assert.Equal(DatabaseSchemaManagement.DatabaseSchemaMismatchEnum.DatabaseNewerThanProgram, schema.GetDatabaseSchemaVersionMatch(connection))

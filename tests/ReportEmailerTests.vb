@@ -45,9 +45,10 @@ Public Class ReportEmailerTests
     End Sub
 
     ''' <summary>A task whose daily event began five minutes ago and that last ran at the time given.</summary>
-    Private Function SaveTask(lastRunTime As Date, Optional fileOutputPath As String = Nothing, Optional reports As ExecutiveWorkflowReport() = Nothing) As ScheduledReportTask
+    Private Function SaveTask(lastRunTime As Date, Optional fileOutputPath As String = Nothing, Optional reports As ExecutiveWorkflowReport() = Nothing,
+                              Optional recipientEmails As String = "boss@example.com", Optional active As Boolean = True) As ScheduledReportTask
         Dim now = Date.Now
-        Dim task As New ScheduledReportTask With {.Name = "Weekly jobs", .RecipientEmails = "boss@example.com", .LastRunTime = lastRunTime, .FileOutputPath = fileOutputPath}
+        Dim task As New ScheduledReportTask With {.Name = "Weekly jobs", .RecipientEmails = recipientEmails, .LastRunTime = lastRunTime, .FileOutputPath = fileOutputPath, .Active = active}
         task.Schedule.Name = "Daily"
         task.Schedule.Events.Add(New ScheduleEvent(task.Schedule) With {.Name = "Morning", .StartPoint = New Date(now.Year, now.Month, now.Day, now.Hour, now.Minute, 0).AddMinutes(-5)})
         task.RecipientOnSiteUsers.Add(m_Ann)
@@ -110,6 +111,19 @@ Public Class ReportEmailerTests
         Dim before = StoredMessage.Count()
         Assert.Equal("Iteration completed running through 0 item(s). 0 of which had issues.", RunIteration().Description)
         Assert.Equal(before, StoredMessage.Count())
+    End Sub
+
+    <Fact>
+    Public Sub InactiveTaskDoesNotRun()
+        SaveTask(Date.Now.AddDays(-1), active:=False)
+        Assert.Equal("Iteration completed running through 0 item(s). 0 of which had issues.", RunIteration().Description)
+    End Sub
+
+    <Fact>
+    Public Sub OneInvalidFreeTextAddressDropsTheFreeTextRecipientsButNotTheUsers()
+        SaveTask(Date.Now.AddDays(-1), recipientEmails:="boss@example.com;not an address")
+        RunIteration()
+        Assert.Equal("ann@example.com", StoredMessage.ReadNewest().Headers("X-RcptTo"))
     End Sub
 
     <Fact>
