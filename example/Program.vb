@@ -17,7 +17,7 @@ Module Program
         Using connection = companion.GetSqlConnection()
             connection.Open()
             ' The companion database is a stand-in here: give it its tables on first use.
-            If SqlHelper.Scalar("SELECT OBJECT_ID(N'[dbo].[User]', 'U')", connection, Nothing) Is DBNull.Value Then OnSiteBusinessEntityBase.CreateCompanionSchema(connection)
+            OnSiteBusinessEntityBase.CreateCompanionSchema(connection)
         End Using
 
         Dim states As List(Of InstanceServiceIterationProcessorState)

@@ -31,8 +31,9 @@ Public Class OnSiteBusinessEntityBase
 
     Public Shared ReadOnly Property Connectivity As New OnSiteConnectivity
 
-    ''' <summary>Creates the stand-in's companion tables (CompanionSchema.sql) in an empty database.</summary>
+    ''' <summary>Creates the stand-in's companion tables (CompanionSchema.sql) unless they stand already.</summary>
     Public Shared Sub CreateCompanionSchema(sqlConn As SqlConnection)
+        If SqlHelper.Scalar("SELECT OBJECT_ID(N'[dbo].[User]', 'U')", sqlConn, Nothing) IsNot DBNull.Value Then Return
         Using reader As New IO.StreamReader(GetType(OnSiteBusinessEntityBase).Assembly.GetManifestResourceStream("CompanionSchema.sql"))
             For Each statement In reader.ReadToEnd().Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).Where(Function(l) Not l.StartsWith("--"))
                 SqlHelper.Execute(statement, sqlConn, Nothing)
