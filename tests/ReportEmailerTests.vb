@@ -31,11 +31,7 @@ Public Class ReportEmailerTests
             Execute(companion, $"INSERT INTO Activity (ActivityID, OwnerID, ActivityType, Description) VALUES ('{Guid.NewGuid()}', '{firstJob}', 'Delivery', 'Tiles')")
         End Using
         Using service = Open(ServiceConnectionString)
-            For Each tableName In {"ReportEmailerTaskUserReference", "ReportEmailerTaskExecutiveReportReference", "ReportEmailerTaskStoredSearchFilter", "ReportEmailerTask"}
-                Execute(service, $"DELETE FROM {tableName}")
-            Next
-            Execute(service, "DELETE FROM ScheduleEvent WHERE ScheduleID IN (SELECT ScheduleID FROM Schedule WHERE ScheduleType = 1)")
-            Execute(service, "DELETE FROM Schedule WHERE ScheduleType = 1")
+            DeleteReportTasks(service)
             Execute(service, $"UPDATE Code SET String1 = '{ConfigurationManager.AppSettings("SmtpHost")}', String2 = 'service@example.com', String3 = 'OnSite Service', Integer1 = {ConfigurationManager.AppSettings("SmtpPort")}, Boolean1 = 'FALSE' WHERE DomainNumber = 0 AND CodeNumber = 2")
         End Using
         OnSiteServiceBusinessEntityBase.Options().InvalidatePersistedData()

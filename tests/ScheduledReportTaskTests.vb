@@ -22,11 +22,7 @@ Public Class ScheduledReportTaskTests
             Execute(companion, $"INSERT INTO StoredSearchFilter (StoredSearchFilterID, OwnerUserID, Name, Identifier) VALUES ('{m_Search.StoredSearchFilterID}', '{m_Ann.UserID}', '{m_Search.Name}', '{m_Search.Identifier}')")
         End Using
         Using service = Open(ServiceConnectionString)
-            For Each table In {"ReportEmailerTaskUserReference", "ReportEmailerTaskExecutiveReportReference", "ReportEmailerTaskStoredSearchFilter", "ReportEmailerTask"}
-                Execute(service, $"DELETE FROM {table}")
-            Next
-            Execute(service, "DELETE FROM ScheduleEvent WHERE ScheduleID IN (SELECT ScheduleID FROM Schedule WHERE ScheduleType = 1)")
-            Execute(service, "DELETE FROM Schedule WHERE ScheduleType = 1")
+            DeleteReportTasks(service)
         End Using
     End Sub
 

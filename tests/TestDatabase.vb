@@ -63,6 +63,15 @@ Public Module TestDatabase
         Return builder.ConnectionString
     End Function
 
+    ''' <summary>Removes every report task with its links, schedule and events.</summary>
+    Public Sub DeleteReportTasks(service As SqlConnection)
+        For Each table In {"ReportEmailerTaskUserReference", "ReportEmailerTaskExecutiveReportReference", "ReportEmailerTaskStoredSearchFilter", "ReportEmailerTask"}
+            Execute(service, $"DELETE FROM {table}")
+        Next
+        Execute(service, "DELETE FROM ScheduleEvent WHERE ScheduleID IN (SELECT ScheduleID FROM Schedule WHERE ScheduleType = 1)")
+        Execute(service, "DELETE FROM Schedule WHERE ScheduleType = 1")
+    End Sub
+
     Public Function Open(connectionString As String) As SqlConnection
         Dim connection As New SqlConnection(connectionString)
         connection.Open()

@@ -599,19 +599,11 @@ End Class
 Public Module DataHelperModule
     Public Function SaveCreatedReference(table As String, ownerColumn As String, ownerID As Guid, referenceColumn As String, referenceID As Guid,
                                          sqlConn As SqlConnection, sqlTrans As SqlTransaction) As Integer
-        Return ExecuteReference($"INSERT INTO [{table}] ([{ownerColumn}], [{referenceColumn}]) VALUES (@Owner, @Reference)", ownerID, referenceID, sqlConn, sqlTrans)
+        Return SqlHelper.Execute($"INSERT INTO [{table}] ([{ownerColumn}], [{referenceColumn}]) VALUES (@p0, @p1)", sqlConn, sqlTrans, New Object() {ownerID, referenceID})
     End Function
 
     Public Function SaveDeletedReference(table As String, ownerColumn As String, ownerID As Guid, referenceColumn As String, referenceID As Guid,
                                          sqlConn As SqlConnection, sqlTrans As SqlTransaction) As Integer
-        Return ExecuteReference($"DELETE FROM [{table}] WHERE [{ownerColumn}] = @Owner AND [{referenceColumn}] = @Reference", ownerID, referenceID, sqlConn, sqlTrans)
-    End Function
-
-    Private Function ExecuteReference(sql As String, ownerID As Guid, referenceID As Guid, sqlConn As SqlConnection, sqlTrans As SqlTransaction) As Integer
-        Using cmd As New SqlCommand(sql, sqlConn, sqlTrans)
-            cmd.Parameters.Add("@Owner", SqlDbType.UniqueIdentifier).Value = ownerID
-            cmd.Parameters.Add("@Reference", SqlDbType.UniqueIdentifier).Value = referenceID
-            Return cmd.ExecuteNonQuery()
-        End Using
+        Return SqlHelper.Execute($"DELETE FROM [{table}] WHERE [{ownerColumn}] = @p0 AND [{referenceColumn}] = @p1", sqlConn, sqlTrans, New Object() {ownerID, referenceID})
     End Function
 End Module

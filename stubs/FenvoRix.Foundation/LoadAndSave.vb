@@ -75,7 +75,7 @@ Public Class SqlBuilder
             If values.Count = 0 Then Return 0
             sql = $"UPDATE [dbo].[{TableName}] SET {String.Join(", ", values.Select(Function(c) ColumnName(c) & " = " & parameter(c)))} WHERE {KeyCondition(parameter)}"
         End If
-        Return Execute(sql, parameters, sqlConn, sqlTrans)
+        Return SqlHelper.Execute(sql, sqlConn, sqlTrans, parameters)
     End Function
 
     ''' <summary>Deletes the entity's row by its primary key.</summary>
@@ -85,7 +85,7 @@ Public Class SqlBuilder
                                                                                parameters.Add(GetValue(c))
                                                                                Return "@p" & (parameters.Count - 1)
                                                                            End Function)
-        Return Execute(sql, parameters, sqlConn, sqlTrans)
+        Return SqlHelper.Execute(sql, sqlConn, sqlTrans, parameters)
     End Function
 
     Private Shared Function ColumnName(column As SqlBuilderColumn) As String
@@ -96,15 +96,6 @@ Public Class SqlBuilder
         Dim keys = Columns.Where(Function(c) c.IsPrimaryKeyColumn).ToList()
         If keys.Count = 0 Then Throw New InvalidOperationException($"The save builder of {TableName} has no primary key column.")
         Return String.Join(" AND ", keys.Select(Function(c) ColumnName(c) & " = " & parameter(c)))
-    End Function
-
-    Private Shared Function Execute(sql As String, parameters As List(Of Object), sqlConn As SqlConnection, sqlTrans As SqlTransaction) As Integer
-        Using cmd As New SqlCommand(sql, sqlConn, sqlTrans)
-            For i = 0 To parameters.Count - 1
-                cmd.Parameters.AddWithValue("@p" & i, parameters(i))
-            Next
-            Return cmd.ExecuteNonQuery()
-        End Using
     End Function
 
 

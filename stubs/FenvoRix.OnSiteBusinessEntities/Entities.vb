@@ -250,20 +250,15 @@ Public Module CreateOnSiteSqlLoadBuilder
         End Function
 
         Public Function Load(sqlConn As SqlConnection, Optional sqlTrans As SqlTransaction = Nothing) As List(Of T)
-            Dim result As New List(Of T)
             Dim columns = {m_ConstructorColumn}.Concat(m_Columns.Select(Function(c) c.Item1)).Select(Function(d) $"[{d.DatabaseColumnName}]")
-            Using cmd As New SqlCommand($"SELECT {String.Join(", ", columns)} FROM [{SqlTable}]", sqlConn, sqlTrans)
-                Using reader = cmd.ExecuteReader()
-                    While reader.Read()
-                        Dim entity = m_Constructor(reader.GetValue(0))
-                        For i = 0 To m_Columns.Count - 1
-                            m_Columns(i).Item2.Invoke(entity, If(reader.IsDBNull(i + 1), Nothing, reader.GetValue(i + 1)))
-                        Next
-                        result.Add(entity)
-                    End While
-                End Using
-            End Using
-            Return result
+            Return OnSiteBusinessEntityBase.Query($"SELECT {String.Join(", ", columns)} FROM [{SqlTable}]",
+                                                  Function(r)
+                                                      Dim entity = m_Constructor(r.GetValue(0))
+                                                      For i = 0 To m_Columns.Count - 1
+                                                          m_Columns(i).Item2.Invoke(entity, If(r.IsDBNull(i + 1), Nothing, r.GetValue(i + 1)))
+                                                      Next
+                                                      Return entity
+                                                  End Function, sqlConn, sqlTrans)
         End Function
     End Class
 End Module
