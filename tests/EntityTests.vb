@@ -111,8 +111,8 @@ Public Class InstanceAndProcessorStateTests
             added.EndSaveEntity()
             Dim reloaded = Instance.Load(connection).Single(Function(i) i.InstanceID = added.InstanceID)
             Assert.Equal("Renamed", reloaded.Description)
-            Assert.Equal(DBNull.Value, Scalar(connection, $"SELECT EmailLogFileRequestedOnUTC FROM Instance WHERE InstanceID = '{added.InstanceID}'"))
-            Execute(connection, $"DELETE FROM Instance WHERE InstanceID = '{added.InstanceID}'")
+            Assert.Equal(DBNull.Value, Scalar(connection, "SELECT EmailLogFileRequestedOnUTC FROM Instance WHERE InstanceID = @p0", added.InstanceID))
+            Execute(connection, "DELETE FROM Instance WHERE InstanceID = @p0", added.InstanceID)
         End Using
     End Sub
 
@@ -151,8 +151,8 @@ Public Class InstanceAndProcessorStateTests
         log.Description = log.GenerateDescription()
         Dim id = log.Save()
         Using connection = Open(ServiceConnectionString)
-            Assert.Equal("Iteration completed without errors.", Scalar(connection, $"SELECT Description FROM ServiceProviderOverrideIterationLog WHERE ID = {id}"))
-            Assert.Equal("100,Ran Successfully, updated 2 Service Providers.", Scalar(connection, $"SELECT CONCAT(EventType, ',', Description) FROM ServiceProviderOverrideIterationLogEvent WHERE IterationLogID = {id}"))
+            Assert.Equal("Iteration completed without errors.", Scalar(connection, "SELECT Description FROM ServiceProviderOverrideIterationLog WHERE ID = @p0", id))
+            Assert.Equal("100,Ran Successfully, updated 2 Service Providers.", Scalar(connection, "SELECT CONCAT(EventType, ',', Description) FROM ServiceProviderOverrideIterationLogEvent WHERE IterationLogID = @p0", id))
         End Using
     End Sub
 End Class

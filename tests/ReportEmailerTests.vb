@@ -17,22 +17,24 @@ Public Class ReportEmailerTests
             For Each tableName In {"[User]", "ExecutiveReport", "ExecutiveReportColumn", "StoredSearchFilter", "Workflow", "Contact", "Activity"}
                 Execute(companion, $"DELETE FROM {tableName}")
             Next
-            Execute(companion, $"INSERT INTO [User] (UserID, FullName, WorkEmail) VALUES ('{m_Ann.UserID}', '{m_Ann.FullName}', '{m_Ann.WorkEmail}')")
+            Execute(companion, "INSERT INTO [User] (UserID, FullName, WorkEmail) VALUES (@p0, @p1, @p2)", m_Ann.UserID, m_Ann.FullName, m_Ann.WorkEmail)
             For Each report In {m_Jobs, m_Variations}
-                Execute(companion, $"INSERT INTO ExecutiveReport (ReportID, Name, ReportType) VALUES ('{report.ReportID}', '{report.Name}', {CInt(report.ReportType)})")
-                Execute(companion, $"INSERT INTO ExecutiveReportColumn (ReportID, ColumnIndex, PropertyName, Header) VALUES ('{report.ReportID}', 0, 'ContractNo', 'Contract')")
-                Execute(companion, $"INSERT INTO ExecutiveReportColumn (ReportID, ColumnIndex, PropertyName, Header) VALUES ('{report.ReportID}', 1, 'Name', 'Job')")
-                Execute(companion, $"INSERT INTO ExecutiveReportColumn (ReportID, ColumnIndex, PropertyName, Header, DefaultSort, Format) VALUES ('{report.ReportID}', 2, 'StartDate', 'Start', 0, 'd')")
+                Execute(companion, "INSERT INTO ExecutiveReport (ReportID, Name, ReportType) VALUES (@p0, @p1, @p2)", report.ReportID, report.Name, CInt(report.ReportType))
+                Execute(companion, "INSERT INTO ExecutiveReportColumn (ReportID, ColumnIndex, PropertyName, Header) VALUES (@p0, 0, 'ContractNo', 'Contract')", report.ReportID)
+                Execute(companion, "INSERT INTO ExecutiveReportColumn (ReportID, ColumnIndex, PropertyName, Header) VALUES (@p0, 1, 'Name', 'Job')", report.ReportID)
+                Execute(companion, "INSERT INTO ExecutiveReportColumn (ReportID, ColumnIndex, PropertyName, Header, DefaultSort, Format) VALUES (@p0, 2, 'StartDate', 'Start', 0, 'd')", report.ReportID)
             Next
-            Execute(companion, $"INSERT INTO Workflow (WorkflowID, WorkflowType, ContractNo, Name, Description, Address, StartDate) VALUES ('{firstJob}', 1, 'J-1', 'Library roof', 'Replace the roof', '1 Main St', '2026-03-01')")
-            Execute(companion, $"INSERT INTO Workflow (WorkflowID, WorkflowType, ContractNo, Name, StartDate) VALUES ('{Guid.NewGuid()}', 1, 'J-2', 'School hall', '2026-02-01')")
-            Execute(companion, $"INSERT INTO StoredSearchFilter (StoredSearchFilterID, OwnerUserID, Name, Identifier, FilterValues) VALUES ('{m_Inspections.StoredSearchFilterID}', '{m_Ann.UserID}', '{m_Inspections.Name}', '{m_Inspections.Identifier}', 'Include=Jobs;ActivityType=Inspection')")
-            Execute(companion, $"INSERT INTO Activity (ActivityID, OwnerID, ActivityType, Description, BookedStart) VALUES ('{Guid.NewGuid()}', '{firstJob}', 'Inspection', 'Roof inspection', '2026-03-02')")
-            Execute(companion, $"INSERT INTO Activity (ActivityID, OwnerID, ActivityType, Description) VALUES ('{Guid.NewGuid()}', '{firstJob}', 'Delivery', 'Tiles')")
+            Execute(companion, "INSERT INTO Workflow (WorkflowID, WorkflowType, ContractNo, Name, Description, Address, StartDate) VALUES (@p0, 1, 'J-1', 'Library roof', 'Replace the roof', '1 Main St', '2026-03-01')", firstJob)
+            Execute(companion, "INSERT INTO Workflow (WorkflowID, WorkflowType, ContractNo, Name, StartDate) VALUES (@p0, 1, 'J-2', 'School hall', '2026-02-01')", Guid.NewGuid())
+            Execute(companion, "INSERT INTO StoredSearchFilter (StoredSearchFilterID, OwnerUserID, Name, Identifier, FilterValues) VALUES (@p0, @p1, @p2, @p3, 'Include=Jobs;ActivityType=Inspection')",
+                    m_Inspections.StoredSearchFilterID, m_Ann.UserID, m_Inspections.Name, m_Inspections.Identifier)
+            Execute(companion, "INSERT INTO Activity (ActivityID, OwnerID, ActivityType, Description, BookedStart) VALUES (@p0, @p1, 'Inspection', 'Roof inspection', '2026-03-02')", Guid.NewGuid(), firstJob)
+            Execute(companion, "INSERT INTO Activity (ActivityID, OwnerID, ActivityType, Description) VALUES (@p0, @p1, 'Delivery', 'Tiles')", Guid.NewGuid(), firstJob)
         End Using
         Using service = Open(ServiceConnectionString)
             DeleteReportTasks(service)
-            Execute(service, $"UPDATE Code SET String1 = '{ConfigurationManager.AppSettings("SmtpHost")}', String2 = 'service@example.com', String3 = 'OnSite Service', Integer1 = {ConfigurationManager.AppSettings("SmtpPort")}, Boolean1 = 'FALSE' WHERE DomainNumber = 0 AND CodeNumber = 2")
+            Execute(service, "UPDATE Code SET String1 = @p0, String2 = 'service@example.com', String3 = 'OnSite Service', Integer1 = @p1, Boolean1 = 'FALSE' WHERE DomainNumber = 0 AND CodeNumber = 2",
+                    ConfigurationManager.AppSettings("SmtpHost"), CInt(ConfigurationManager.AppSettings("SmtpPort")))
         End Using
         OnSiteServiceBusinessEntityBase.Options().InvalidatePersistedData()
         ' Files left by a failed send would clash with reports of the same name made in the same second.

@@ -12,9 +12,9 @@ Public Class ServiceProviderOverrideTests
     Public Sub New()
         Using companion = Open(CompanionConnectionString)
             Execute(companion, "DELETE FROM ServiceProvider")
-            Execute(companion, $"INSERT INTO ServiceProvider (ServiceProviderID, Name, OverrideRequirements, OverrideRequirementsUntilDate) VALUES ('{m_Expired}', 'Expired', 'TRUE', '{Date.Now.AddDays(-1):yyyy-MM-dd HH:mm:ss}')")
-            Execute(companion, $"INSERT INTO ServiceProvider (ServiceProviderID, Name, OverrideRequirements, OverrideRequirementsUntilDate) VALUES ('{Guid.NewGuid()}', 'Current', 'TRUE', '{Date.Now.AddDays(1):yyyy-MM-dd HH:mm:ss}')")
-            Execute(companion, $"INSERT INTO ServiceProvider (ServiceProviderID, Name, OverrideRequirements) VALUES ('{Guid.NewGuid()}', 'Open ended', 'TRUE')")
+            Execute(companion, "INSERT INTO ServiceProvider (ServiceProviderID, Name, OverrideRequirements, OverrideRequirementsUntilDate) VALUES (@p0, 'Expired', 'TRUE', @p1)", m_Expired, Date.Now.AddDays(-1))
+            Execute(companion, "INSERT INTO ServiceProvider (ServiceProviderID, Name, OverrideRequirements, OverrideRequirementsUntilDate) VALUES (@p0, 'Current', 'TRUE', @p1)", Guid.NewGuid(), Date.Now.AddDays(1))
+            Execute(companion, "INSERT INTO ServiceProvider (ServiceProviderID, Name, OverrideRequirements) VALUES (@p0, 'Open ended', 'TRUE')", Guid.NewGuid())
         End Using
         Using service = Open(ServiceConnectionString)
             Dim schedule = OverrideSchedule(service)
@@ -94,7 +94,7 @@ Public Class DocumentMetaDataCachingTests
     Private Sub AddDocument(path As String, Optional content As String = Nothing)
         If content IsNot Nothing Then File.WriteAllText(path, content)
         Using companion = Open(CompanionConnectionString)
-            Execute(companion, $"INSERT INTO Document (DocumentID, FilePath) VALUES ('{Guid.NewGuid()}', '{path}')")
+            Execute(companion, "INSERT INTO Document (DocumentID, FilePath) VALUES (@p0, @p1)", Guid.NewGuid(), path)
         End Using
     End Sub
 

@@ -16,10 +16,10 @@ Public Class ScheduledReportTaskTests
                 Execute(companion, $"DELETE FROM {table}")
             Next
             For Each user In {m_Ann, m_Bob}
-                Execute(companion, $"INSERT INTO [User] (UserID, FullName, WorkEmail) VALUES ('{user.UserID}', '{user.FullName}', '{user.WorkEmail}')")
+                Execute(companion, "INSERT INTO [User] (UserID, FullName, WorkEmail) VALUES (@p0, @p1, @p2)", user.UserID, user.FullName, user.WorkEmail)
             Next
-            Execute(companion, $"INSERT INTO ExecutiveReport (ReportID, Name, ReportType) VALUES ('{m_Report.ReportID}', '{m_Report.Name}', 1)")
-            Execute(companion, $"INSERT INTO StoredSearchFilter (StoredSearchFilterID, OwnerUserID, Name, Identifier) VALUES ('{m_Search.StoredSearchFilterID}', '{m_Ann.UserID}', '{m_Search.Name}', '{m_Search.Identifier}')")
+            Execute(companion, "INSERT INTO ExecutiveReport (ReportID, Name, ReportType) VALUES (@p0, @p1, 1)", m_Report.ReportID, m_Report.Name)
+            Execute(companion, "INSERT INTO StoredSearchFilter (StoredSearchFilterID, OwnerUserID, Name, Identifier) VALUES (@p0, @p1, @p2, @p3)", m_Search.StoredSearchFilterID, m_Ann.UserID, m_Search.Name, m_Search.Identifier)
         End Using
         Using service = Open(ServiceConnectionString)
             DeleteReportTasks(service)
@@ -91,8 +91,8 @@ Public Class ScheduledReportTaskTests
             For Each table In {"ReportEmailerTask", "ReportEmailerTaskUserReference", "ReportEmailerTaskExecutiveReportReference", "ReportEmailerTaskStoredSearchFilter"}
                 Assert.Equal(0, Scalar(service, $"SELECT COUNT(*) FROM {table}"))
             Next
-            Assert.Equal(0, Scalar(service, $"SELECT COUNT(*) FROM Schedule WHERE ScheduleID = '{task.Schedule.ScheduleID}'"))
-            Assert.Equal(0, Scalar(service, $"SELECT COUNT(*) FROM ScheduleEvent WHERE ScheduleID = '{task.Schedule.ScheduleID}'"))
+            Assert.Equal(0, Scalar(service, "SELECT COUNT(*) FROM Schedule WHERE ScheduleID = @p0", task.Schedule.ScheduleID))
+            Assert.Equal(0, Scalar(service, "SELECT COUNT(*) FROM ScheduleEvent WHERE ScheduleID = @p0", task.Schedule.ScheduleID))
         End Using
     End Sub
 
@@ -101,7 +101,7 @@ Public Class ScheduledReportTaskTests
         Using service = Open(ServiceConnectionString)
             Dim task = NewTask(m_Ann)
             Save(task, service)
-            Execute(service, $"INSERT INTO ReportEmailerTaskUserReference (ReportEmailID, UserID) VALUES ('{task.ReportEmailID}', '{Guid.NewGuid()}')")
+            Execute(service, "INSERT INTO ReportEmailerTaskUserReference (ReportEmailID, UserID) VALUES (@p0, @p1)", task.ReportEmailID, Guid.NewGuid())
 
             Dim loaded = LoadTasks(service).Single()
             Assert.Equal({m_Ann.UserID}, loaded.RecipientOnSiteUsers.Select(Function(u) u.UserID))

@@ -78,15 +78,12 @@ Public Module TestDatabase
         Return connection
     End Function
 
-    Public Function Execute(connection As SqlConnection, sql As String) As Integer
-        Using cmd As New SqlCommand(sql, connection)
-            Return cmd.ExecuteNonQuery()
-        End Using
+    ''' <summary>Runs the SQL with the values bound as @p0, @p1 …</summary>
+    Public Function Execute(connection As SqlConnection, sql As String, ParamArray values As Object()) As Integer
+        Return Foundation.SqlHelper.Execute(sql, connection, Nothing, values)
     End Function
 
-    Public Function Scalar(connection As SqlConnection, sql As String) As Object
-        Using cmd As New SqlCommand(sql, connection)
-            Return cmd.ExecuteScalar()
-        End Using
+    Public Function Scalar(connection As SqlConnection, sql As String, ParamArray values As Object()) As Object
+        Return Foundation.SqlHelper.Scalar(sql, connection, Nothing, values)
     End Function
 End Module

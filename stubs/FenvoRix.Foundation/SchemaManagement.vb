@@ -27,7 +27,7 @@ Public NotInheritable Class SqlHelper
         End Using
     End Function
 
-    Private Shared Function CreateCommand(sql As String, connection As SqlConnection, transaction As SqlTransaction, parameters As IList(Of Object)) As SqlCommand
+    Public Shared Function CreateCommand(sql As String, connection As SqlConnection, transaction As SqlTransaction, parameters As IList(Of Object)) As SqlCommand
         Dim cmd As New SqlCommand(sql, connection, transaction)
         If parameters IsNot Nothing Then
             For i = 0 To parameters.Count - 1
@@ -439,7 +439,7 @@ Public MustInherit Class CsSqlScriptV2
         End Function
 
         Private Function ConstraintExists(name As String) As Boolean
-            Return SqlHelper.Exists($"SELECT NULL FROM sys.objects WHERE name = '{name}'", Script.m_Connection, Script.m_Transaction)
+            Return SqlHelper.Exists("SELECT NULL FROM sys.objects WHERE name = @p0", Script.m_Connection, Script.m_Transaction, New Object() {name})
         End Function
 
         ''' <summary>Creates the table with its keys; False when it stood already.</summary>

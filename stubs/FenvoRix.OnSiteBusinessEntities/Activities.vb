@@ -37,8 +37,8 @@ Public Class Contact
     Public Property Address As String
 
     Friend Shared Function LoadOfType(Of T As {Contact, New})(contactType As Integer, sqlConn As SqlConnection, sqlTrans As SqlTransaction) As List(Of T)
-        Return OnSiteBusinessEntityBase.Query($"SELECT [ContactID], [Name], [Address] FROM [dbo].[Contact] WHERE [ContactType] = {contactType} ORDER BY [Name]",
-                                              Function(r) New T With {.ContactID = r.GetGuid(0), .Name = r.GetString(1), .Address = TryCast(r(2), String)}, sqlConn, sqlTrans)
+        Return OnSiteBusinessEntityBase.Query("SELECT [ContactID], [Name], [Address] FROM [dbo].[Contact] WHERE [ContactType] = @p0 ORDER BY [Name]",
+                                              Function(r) New T With {.ContactID = r.GetGuid(0), .Name = r.GetString(1), .Address = TryCast(r(2), String)}, sqlConn, sqlTrans, New Object() {contactType})
     End Function
 End Class
 
@@ -134,7 +134,7 @@ Public Class CombinedDisplayActivityGroup
         Get
             If m_Activities Is Nothing Then
                 m_Activities = OnSiteBusinessEntityBase.Query(
-                    $"SELECT [ActivityType], [Description], [BookedStart], [ForecastedStart], [Start], [ForecastedCompletion], [BookedCompletion], [Completion], [ServiceProvider], [AheadBehind], [UserName], [DefectDetail], [DefectAction], [DefectLocation], [DefectCategory] FROM [dbo].[Activity] WHERE [OwnerID] = '{m_OwnerID}' ORDER BY [BookedStart]",
+                    "SELECT [ActivityType], [Description], [BookedStart], [ForecastedStart], [Start], [ForecastedCompletion], [BookedCompletion], [Completion], [ServiceProvider], [AheadBehind], [UserName], [DefectDetail], [DefectAction], [DefectLocation], [DefectCategory] FROM [dbo].[Activity] WHERE [OwnerID] = @p0 ORDER BY [BookedStart]",
                     Function(r)
                         Dim value = Function(i As Integer) If(r.IsDBNull(i), Nothing, r.GetValue(i))
                         Dim activity As New CombinedDisplayActivity With {.ActivityType = r.GetString(0), .Description = value(1), .BookedStart = value(2), .ForecastedStart = value(3), .Start = value(4),
@@ -142,7 +142,7 @@ Public Class CombinedDisplayActivityGroup
                             .DefectDetail = value(11), .DefectAction = value(12), .DefectLocation = value(13), .DefectCategory = value(14)}
                         m_Describe(activity)
                         Return activity
-                    End Function).Where(AddressOf m_Filter.Matches).ToList()
+                    End Function, values:=New Object() {m_OwnerID}).Where(AddressOf m_Filter.Matches).ToList()
             End If
             Return m_Activities
         End Get

@@ -42,15 +42,15 @@ Public Class OnSiteBusinessEntityBase
     End Sub
 
     ''' <summary>The rows of a companion query, over a connection of its own.</summary>
-    Friend Shared Function Query(Of T)(sql As String, read As Func(Of IDataRecord, T), Optional sqlConn As SqlConnection = Nothing, Optional sqlTrans As SqlTransaction = Nothing) As List(Of T)
+    Friend Shared Function Query(Of T)(sql As String, read As Func(Of IDataRecord, T), Optional sqlConn As SqlConnection = Nothing, Optional sqlTrans As SqlTransaction = Nothing, Optional values As IList(Of Object) = Nothing) As List(Of T)
         If sqlConn Is Nothing Then
             Using connection = Connectivity.GetSqlConnection()
                 connection.Open()
-                Return Query(sql, read, connection)
+                Return Query(sql, read, connection, Nothing, values)
             End Using
         End If
         Dim result As New List(Of T)
-        Using cmd As New SqlCommand(sql, sqlConn, sqlTrans)
+        Using cmd = SqlHelper.CreateCommand(sql, sqlConn, sqlTrans, values)
             Using reader = cmd.ExecuteReader()
                 While reader.Read()
                     result.Add(read(reader))

@@ -21,10 +21,10 @@ Public Class Workflow
     Public Property StartDate As Date?
 
     Friend Shared Function LoadOfType(Of T As {Workflow, New})(workflowType As Integer, sqlConn As SqlConnection, sqlTrans As SqlTransaction) As List(Of T)
-        Return OnSiteBusinessEntityBase.Query($"SELECT [WorkflowID], [Name], [Description], [ContractNo], [Address], [StartDate] FROM [dbo].[Workflow] WHERE [WorkflowType] = {workflowType} ORDER BY [Name]",
+        Return OnSiteBusinessEntityBase.Query("SELECT [WorkflowID], [Name], [Description], [ContractNo], [Address], [StartDate] FROM [dbo].[Workflow] WHERE [WorkflowType] = @p0 ORDER BY [Name]",
                                               Function(r) New T With {.WorkflowID = r.GetGuid(0), .Name = r.GetString(1), .Description = TryCast(r(2), String), .ContractNo = TryCast(r(3), String),
                                                                       .Address = TryCast(r(4), String), .StartDate = If(r.IsDBNull(5), Nothing, CType(r.GetDateTime(5), Date?))},
-                                              sqlConn, sqlTrans)
+                                              sqlConn, sqlTrans, New Object() {workflowType})
     End Function
 End Class
 
@@ -99,9 +99,10 @@ Public Class ExecutiveWorkflowReport
     Public ReadOnly Property Columns As List(Of ExecutiveReportColumn)
         Get
             If m_Columns Is Nothing Then
-                m_Columns = OnSiteBusinessEntityBase.Query($"SELECT [ColumnIndex], [PropertyName], [Header], [DefaultSort] FROM [dbo].[ExecutiveReportColumn] WHERE [ReportID] = '{ReportID}' ORDER BY [ColumnIndex]",
+                m_Columns = OnSiteBusinessEntityBase.Query("SELECT [ColumnIndex], [PropertyName], [Header], [DefaultSort] FROM [dbo].[ExecutiveReportColumn] WHERE [ReportID] = @p0 ORDER BY [ColumnIndex]",
                                                            Function(r) New ExecutiveReportColumn With {.ReportID = ReportID, .ColumnIndex = r.GetInt32(0), .PropertyName = r.GetString(1), .Header = r.GetString(2),
-                                                                                                      .DefaultSort = If(r.IsDBNull(3), Nothing, CType(r.GetInt32(3), ListSortDirection?))})
+                                                                                                      .DefaultSort = If(r.IsDBNull(3), Nothing, CType(r.GetInt32(3), ListSortDirection?))},
+                                                           values:=New Object() {ReportID})
             End If
             Return m_Columns
         End Get

@@ -90,8 +90,9 @@ Friend Module TSqlRewriter
         Dim sql = statement.Trim()
 
         sql = Regex.Replace(sql, "OBJECT_ID\s*\(\s*N?'([^']*)'\s*(,\s*N?'[^']*'\s*)?\)", Function(m) $"(to_regclass('{ObjectName(m.Groups(1).Value)}')::oid::int)", Options)
-        sql = Regex.Replace(sql, "FROM\s+sys\.objects\s+WHERE\s+name\s*=\s*N?'([^']*)'",
-                            Function(m) $"FROM (SELECT conname::text AS name FROM pg_constraint UNION ALL SELECT relname::text FROM pg_class) sys_objects WHERE name = '{ObjectName(m.Groups(1).Value)}'", Options)
+        sql = Regex.Replace(sql, "FROM\s+sys\.objects\s+WHERE\s+name\s*=\s*(?:N?'([^']*)'|(@\w+))",
+                            Function(m) "FROM (SELECT conname::text AS name FROM pg_constraint UNION ALL SELECT relname::text FROM pg_class) sys_objects WHERE name = " &
+                                        If(m.Groups(2).Success, $"left(lower(CAST({m.Groups(2).Value} AS text)), 63)", $"'{ObjectName(m.Groups(1).Value)}'"), Options)
 
         ' String literals are set aside, so that nothing below touches them.
         Dim literals As New List(Of String)
