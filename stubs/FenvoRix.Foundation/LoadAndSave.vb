@@ -221,10 +221,8 @@ Public Class SqlLoadBuilderWithContext(Of T)
         If keys.Count > 0 Then sql.Append(" ORDER BY ").Append(String.Join(", ", keys.Select(Function(d) $"{DatabaseTableAlias}.[{d.DatabaseColumnName}]")))
 
         Dim rows As New List(Of Object())
-        Using cmd As New SqlCommand(sql.ToString(), sqlConn, sqlTrans) With {.CommandTimeout = QueryTimeout}
-            For i = 0 To parameters.Count - 1
-                cmd.Parameters.AddWithValue("@p" & i, parameters(i))
-            Next
+        Using cmd = SqlHelper.CreateCommand(sql.ToString(), sqlConn, sqlTrans, parameters)
+            cmd.CommandTimeout = QueryTimeout
             Using reader = cmd.ExecuteReader()
                 While reader.Read()
                     rows.Add(Enumerable.Range(0, reader.FieldCount).Select(Function(i) If(reader.IsDBNull(i), Nothing, reader.GetValue(i))).ToArray())

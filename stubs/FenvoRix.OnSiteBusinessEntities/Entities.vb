@@ -183,15 +183,10 @@ Public NotInheritable Class BusinessEntityOptions
             If name Is Nothing Then Return Nothing
             Dim result As New Code With {.DomainNumber = domain, .CodeNumber = code, .Name = CStr(name)}
             If OptionCodeStore.PropertyTableExists(connection, Nothing) Then
-                Using cmd As New SqlCommand("SELECT [PropertyName], [Value] FROM [dbo].[CodeProperty] WHERE [DomainNumber] = @p0 AND [CodeNumber] = @p1", connection)
-                    cmd.Parameters.AddWithValue("@p0", domain)
-                    cmd.Parameters.AddWithValue("@p1", code)
-                    Using reader = cmd.ExecuteReader()
-                        While reader.Read()
-                            result.Properties([Enum].Parse(GetType(Code.PropertyNames), reader.GetString(0))) = TryCast(reader(1), String)
-                        End While
-                    End Using
-                End Using
+                For Each row In OnSiteBusinessEntityBase.Query("SELECT [PropertyName], [Value] FROM [dbo].[CodeProperty] WHERE [DomainNumber] = @p0 AND [CodeNumber] = @p1",
+                                                               Function(r) Tuple.Create(r.GetString(0), TryCast(r(1), String)), connection, Nothing, New Object() {domain, code})
+                    result.Properties([Enum].Parse(GetType(Code.PropertyNames), row.Item1)) = row.Item2
+                Next
             End If
             Return result
         End Using
