@@ -55,10 +55,10 @@ Public Class ActivityReportExcelGenerator
 
             onSiteFastSqlConn.Open()
 
-            If loadOptions.JobLoadOptions IsNot Nothing Then jobs = OnSiteBusinessEntities.Job.Load(loadOptions.JobLoadOptions, OnSiteBusinessEntities.Workflow.LoadTypeEnum.Fast, onSiteFastSqlConn, onSiteSqlTrans)
-            If loadOptions.ClientLoadOptions IsNot Nothing Then clients = OnSiteBusinessEntities.Client.Load(loadOptions.ClientLoadOptions, onSiteFastSqlConn, onSiteSqlTrans)
+            If loadOptions.JobLoadOptions IsNot Nothing Then jobs = OnSiteBusinessEntities.Job.Load(loadOptions.JobLoadOptions, OnSiteBusinessEntities.Workflow.LoadTypeEnum.Fast, onSiteFastSqlConn, Nothing)
+            If loadOptions.ClientLoadOptions IsNot Nothing Then clients = OnSiteBusinessEntities.Client.Load(loadOptions.ClientLoadOptions, onSiteFastSqlConn, Nothing)
             ' Union merges people into the client sequence and drops duplicates.
-            If loadOptions.PersonLoadOptions IsNot Nothing Then clients = clients.Union(OnSiteBusinessEntities.Person.Load(Of OnSiteBusinessEntities.Person)(loadOptions.PersonLoadOptions, onSiteFastSqlConn, onSiteSqlTrans))
+            If loadOptions.PersonLoadOptions IsNot Nothing Then clients = clients.Union(OnSiteBusinessEntities.Person.Load(Of OnSiteBusinessEntities.Person)(loadOptions.PersonLoadOptions, onSiteFastSqlConn, Nothing))
         End Using
 
         ' Union removes duplicate groups, as decided by their equality, so a job or client that

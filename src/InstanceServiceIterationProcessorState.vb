@@ -96,7 +96,7 @@ Public Class InstanceServiceIterationProcessorState
     Public Shared Function Load(sqlConn As Data.SqlClient.SqlConnection, Optional sqlTrans As SqlClient.SqlTransaction = Nothing, Optional instanceByIDDict As IDictionary(Of Guid, Instance) = Nothing) As List(Of InstanceServiceIterationProcessorState)
         ' OBJECT_ID with type 'U' returns NULL when no user table of that name exists. In that
         ' case callers get Nothing, not an empty list.
-        Using sqlcmd As SqlClient.SqlCommand = New SqlClient.SqlCommand("SELECT OBJECT_ID(N'[dbo].[ProcessorState]', 'U')", sqlConn, sqlTrans)
+        Using sqlcmd As SqlClient.SqlCommand = New SqlClient.SqlCommand("SELECT OBJECT_ID(N'[dbo].[" & INSTANCE_PROCESSOR_STATE_DATABASE_TABLE & "]', 'U')", sqlConn, sqlTrans)
             Dim objExist As Object = sqlcmd.ExecuteScalar()
             If objExist Is DBNull.Value Then
                 ' No table that has our state

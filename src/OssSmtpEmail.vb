@@ -114,8 +114,6 @@ Public Class OssSmtpEmail
         End Sub
 
         Public Function GetSmtpClient() As SmtpClient
-            Dim smtpClient As New SmtpClient
-
             If Not PortNumber.HasValue Then
                 LogFile.EnterTrace("OssSmtpEmail.GetSmtpClient", "Port Number was not specified.")
                 Throw New Exception("Port must be specified to generate a SMTP Client.")
@@ -125,6 +123,8 @@ Public Class OssSmtpEmail
                 LogFile.EnterTrace("OssSmtpEmail.GetSmtpClient", "Host was not specified.")
                 Throw New Exception("Host must be specified to generate a SMTP Client.")
             End If
+
+            Dim smtpClient As New SmtpClient
 
             smtpClient.Host = Host
             smtpClient.Port = PortNumber.Value

@@ -105,6 +105,7 @@ Public NotInheritable Class ReportEmailerProcessIterator
             generatedEmail.SendSmtpEmail(smtpInformation, fromEmailAddress, fromName)
 
         Catch ex As Exception
+            generatedEmail.CleanUpTemporaryAttachments()
             Return iterationLog.LogException(reportTask, "Sending Smtp Email", ex)
         End Try
 
@@ -124,11 +125,12 @@ Public NotInheritable Class ReportEmailerProcessIterator
 
         Catch ex As Exception
             reportTask.CancelSaveEntity()
+            generatedEmail.CleanUpTemporaryAttachments()
             Return iterationLog.LogException(reportTask, "Saving the Report Task", ex)
         End Try
 
-        ' Cleanup runs only when sending and saving both succeeded. The earlier returns leave the
-        ' attachments in the temporary folder.
+        ' The temporary attachments are removed here once sending and saving both succeeded, and
+        ' above when either failed.
         Try
             Foundation.LogFile.EnterTrace("ReportEmailerIterationLog.PerformIteration", "Cleaning up the generated temporary attachments.")
             generatedEmail.CleanUpTemporaryAttachments()

@@ -506,7 +506,7 @@ Public MustInherit Class ReportTask
         ' the UPDATE below cannot produce two rows for the same task and user.
         sqlStatement.AppendLine("DELETE FROM <referenceTable> WHERE <userID> = <oldUser> AND <reportEmailID> IN ")
         sqlStatement.AppendLine("(SELECT <reportEmailID> FROM <referenceTable> WHERE <userID> IN (<newUser>, <oldUser>) ")
-        sqlStatement.AppendLine("GROUP BY [ReportEmailID] HAVING COUNT(DISTINCT [UserID]) > 1);")
+        sqlStatement.AppendLine("GROUP BY <reportEmailID> HAVING COUNT(DISTINCT <userID>) > 1);")
         sqlStatement.Replace("<referenceTable>", userReferenceTable)
         sqlStatement.Replace("<userID>", userReferenceColumnName)
         sqlStatement.Replace("<reportEmailID>", reportEmailReferenceColumnName)

@@ -140,8 +140,8 @@ Public Class ScheduleEvent
 
    Protected Overrides Function GetNewDataKey() As DataKey
       Dim DK As New DataKey(Of Guid, Guid)()
-      DK.Element1 = DK.GetNewElement(ScheduleDescriptor, Me.Schedule.ScheduleID)
-      DK.Element2 = DK.GetNewElement(ScheduleEventIDDescriptor, ScheduleEventID)
+      DK.Element1 = DK.GetNewElement(ScheduleEventIDDescriptor, ScheduleEventID)
+      DK.Element2 = DK.GetNewElement(ScheduleDescriptor, Me.Schedule.ScheduleID)
       Return DK
    End Function
 
@@ -189,6 +189,8 @@ Public Class ScheduleEvent
          Return m_StartPoint
       End Get
       Set(value As DateTime)
+         ' Seconds and milliseconds are dropped, as in the constructor.
+         value = value.AddTicks(-(value.Ticks Mod TimeSpan.TicksPerMinute))
          If Equals(m_StartPoint, value) = False Then
             m_StartPoint = value
             ' Summary and RelativeDayOfMonth are derived from StartPoint, so bound views need

@@ -45,6 +45,8 @@ Public Class DatabaseSchemaTests
             Assert.Equal(DatabaseSchemaManagement.DatabaseSchemaMismatchEnum.DatabaseOlderThanProgram, schema.GetDatabaseSchemaVersionMatch(connection))
             Assert.Null(InstanceServiceIterationProcessorState.Load(connection))
             schema.UpgradeDatabase(connection)
+            Execute(connection, "DROP TABLE ProcessorState")
+            Assert.Equal(4, InstanceServiceIterationProcessorState.Load(connection).Count)
             Execute(connection, "UPDATE VersionInformation SET DatabaseVersion = 9")
             Assert.Equal(DatabaseSchemaManagement.DatabaseSchemaMismatchEnum.DatabaseNewerThanProgram, schema.GetDatabaseSchemaVersionMatch(connection))
         End Using

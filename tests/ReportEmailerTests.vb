@@ -37,7 +37,7 @@ Public Class ReportEmailerTests
                     ConfigurationManager.AppSettings("SmtpHost"), CInt(ConfigurationManager.AppSettings("SmtpPort")))
         End Using
         OnSiteServiceBusinessEntityBase.Options().InvalidatePersistedData()
-        ' Files left by a failed send would clash with reports of the same name made in the same second.
+        ' Files left by an earlier run would clash with reports of the same name made in the same second.
         Dim temporary = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ReportEmailer")
         If Directory.Exists(temporary) Then Array.ForEach(Directory.GetFiles(temporary), AddressOf File.Delete)
     End Sub
@@ -101,6 +101,15 @@ Public Class ReportEmailerTests
         Dim lastRun = CDate(StoredLastRunTime())
         Assert.InRange(Date.SpecifyKind(lastRun, DateTimeKind.Utc).ToLocalTime(), Date.Now.AddMinutes(-1), Date.Now)
         Assert.Empty(Directory.GetFiles(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ReportEmailer")))
+    End Sub
+
+    <Fact>
+    Public Sub ActivityReportExportsWhileTheCallersConnectionHasATransactionOpen()
+        Dim folder = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())
+        Using companion = Open(CompanionConnectionString), transaction = companion.BeginTransaction()
+            Assert.True(New ActivityReportExcelGenerator(m_Inspections).GenerateExcelDocument(companion, transaction, folder).IsGenerated)
+        End Using
+        Directory.Delete(folder, True)
     End Sub
 
     <Fact>

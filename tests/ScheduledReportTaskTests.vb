@@ -126,6 +126,28 @@ Public Class ScheduledReportTaskTests
         End Using
     End Sub
 
+    ''' <summary>A kind of report task whose user link table names its columns otherwise.</summary>
+    Private Class MemberLinkTask
+        Inherits ScheduledReportTask
+
+        Public Shared Function ChangeMember(oldUser As User, newUser As User, service As SqlConnection) As Integer
+            Return ReportTask.BulkChangeRecipientOnSiteUser(oldUser, newUser, "MemberLink", "MemberID", "TaskID", service)
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub BulkChangeOfRecipientUsesTheLinkTablesOwnColumnNames()
+        Using service = Open(ServiceConnectionString)
+            Execute(service, "DROP TABLE IF EXISTS MemberLink")
+            Execute(service, "CREATE TABLE MemberLink (TaskID uniqueidentifier NOT NULL, MemberID uniqueidentifier NOT NULL)")
+            Execute(service, "INSERT INTO MemberLink (TaskID, MemberID) VALUES (@p0, @p1), (@p0, @p2), (@p3, @p1)", Guid.NewGuid(), m_Ann.UserID, m_Bob.UserID, Guid.NewGuid())
+
+            Assert.Equal(1, MemberLinkTask.ChangeMember(m_Ann, m_Bob, service))
+            Assert.Equal(2, Scalar(service, "SELECT COUNT(*) FROM MemberLink WHERE MemberID = @p0", m_Bob.UserID))
+            Assert.Equal(2, Scalar(service, "SELECT COUNT(*) FROM MemberLink"))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub SchedulesLoadByIDAndByType()
         Using service = Open(ServiceConnectionString)

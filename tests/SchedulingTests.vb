@@ -48,6 +48,8 @@ Public Class ScheduleEventTests
         Assert.True(ev.ShouldEventOccur(check, check.AddDays(-1)))
         Assert.False(ev.ShouldEventOccur(check, check.AddMinutes(-5)))
         Assert.False(ev.ShouldEventOccur(check.AddMinutes(30), check.AddDays(-1)))
+        ev.StartPoint = s_Start.AddSeconds(42)
+        Assert.True(ev.ShouldEventOccur(check, check.AddDays(-1)))
     End Sub
 
     <Fact>
