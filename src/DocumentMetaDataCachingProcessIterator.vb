@@ -17,7 +17,7 @@ Public NotInheritable Class DocumentMetaDataCachingProcessIterator
     Private m_DocumentMetaDataCachingOnSiteCode As Code
     Private m_RunOnceOverrideUser As User
 
-    Private m_MedaitR As IMediator
+    Private m_Mediator As IMediator
     Private ReadOnly Property LastRunTime() As Date?
         Get
             ' Never returns Nothing. A job that has never run reports Date.MinValue.
@@ -29,7 +29,7 @@ Public NotInheritable Class DocumentMetaDataCachingProcessIterator
                    onSiteCompanionConnectivity As ConnectivitySqlConnection,
                    documentMetaDataCachingServiceProcessorCode As OnSiteServiceCode,
                    documentMetaDataCachingOnSiteCode As Code,
-                   medaitR As IMediator,
+                   mediator As IMediator,
                    Optional runOnceOverrideUser As User = Nothing)
         MyBase.New()
 
@@ -38,7 +38,7 @@ Public NotInheritable Class DocumentMetaDataCachingProcessIterator
         m_DocumentMetaDataCachingServiceProcessorCode = documentMetaDataCachingServiceProcessorCode
         m_DocumentMetaDataCachingOnSiteCode = documentMetaDataCachingOnSiteCode
         m_RunOnceOverrideUser = runOnceOverrideUser
-        m_MedaitR = medaitR
+        m_Mediator = mediator
 
     End Sub
 
@@ -51,9 +51,7 @@ Public NotInheritable Class DocumentMetaDataCachingProcessIterator
 
             OnSiteServiceBusinessEntityBase.Options()
 
-            Dim iterationLog As DocumentMetaDataCachingIterationLog = PerformIterations(serviceSqlConn, onSiteSqlConn)
-
-            Return iterationLog
+            Return PerformIterations(serviceSqlConn, onSiteSqlConn)
 
         End Using
 
@@ -169,8 +167,7 @@ Public NotInheritable Class DocumentMetaDataCachingProcessIterator
             ' cannot deadlock on a captured context. A failure surfaces as an AggregateException,
             ' which the caller catches.
             Dim updateResult = Task.Run(Async Function()
-                                            Dim confirmResponse = Await m_MedaitR.Send(New UpdateAllDocumentMetaDataCommand())
-                                            Return confirmResponse
+                                            Return Await m_Mediator.Send(New UpdateAllDocumentMetaDataCommand())
                                         End Function).Result
             updated = updateResult.Item1
             ' After -2 the run times stay unchanged, so the failed attempt does not count as the

@@ -50,9 +50,7 @@ Public NotInheritable Class ServiceProviderOverrideProcessIterator
 
             OnSiteServiceBusinessEntityBase.Options()
 
-            Dim iterationLog As ServiceproviderOverrideIterationLog = PerformIterations(serviceSqlConn, onSiteSqlConn)
-
-            Return iterationLog
+            Return PerformIterations(serviceSqlConn, onSiteSqlConn)
 
         End Using
 
