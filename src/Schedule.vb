@@ -77,16 +77,16 @@ Public Class Schedule
         Inherits BusinessEntityCollection(Of ScheduleEvent)
 
         Public Sub New(schedule As Schedule)
-            Me.m_WeakServiceProviderReference = New WeakReference(schedule)
+            Me.m_WeakScheduleReference = New WeakReference(schedule)
         End Sub
 
-        Private m_WeakServiceProviderReference As WeakReference
+        Private m_WeakScheduleReference As WeakReference
 
         Protected Overrides Sub OnListChanged(e As System.ComponentModel.ListChangedEventArgs)
             MyBase.OnListChanged(e)
             ' The collection holds the schedule only weakly. If the schedule has been collected,
             ' the change notice is skipped.
-            Dim schedule As Schedule = m_WeakServiceProviderReference.Target
+            Dim schedule As Schedule = m_WeakScheduleReference.Target
             ' Description is built from the events, so any list change is reported as a
             ' Description change.
             If schedule IsNot Nothing Then schedule.OnPropertyChanged(DescriptionDescriptor)
