@@ -36,7 +36,7 @@ Public Class OnSiteServiceDatabaseSchemaManagement
     Get
       ' Scripts are listed in ascending order of their SqlScriptVersion, 1 to 8. A new script
       ' takes the next number and goes at the end.
-      Return New List(Of CsSqlScriptBase) From {New SQLScript01, New SqlScript02, New SqlScript03, New SqlScript04, New SqlScript05, New SqlScript06, New SqlScript07, New SqlScript08}
+      Return New List(Of CsSqlScriptBase) From {New SqlScript01, New SqlScript02, New SqlScript03, New SqlScript04, New SqlScript05, New SqlScript06, New SqlScript07, New SqlScript08}
     End Get
   End Property
   ''' <summary>
@@ -129,7 +129,7 @@ Public Class OnSiteServiceDatabaseSchemaManagement
 #End Region
 
 #Region "     Sql Script 01                "
-  Private NotInheritable Class SQLScript01
+  Private NotInheritable Class SqlScript01
     Inherits OnSiteServiceSqlScript
     Public Overrides ReadOnly Property SqlScriptVersion As Integer
       Get
