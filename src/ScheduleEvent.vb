@@ -674,7 +674,7 @@ Public Class ScheduleEvent
       ' The one-entry list lets the ScheduleID lookup resolve, and the Where limits rows to
       ' this schedule.
       Dim LB = GetLoadBuilder({schedule}.ToList())
-      LB.WhereBuilder.Where(ScheduleDescriptor, Op.Equal, schedule.ScheduleID)
+      LB.WhereBuilder.Where(ScheduleDescriptor, Op.Equals, schedule.ScheduleID)
       Return LB.Load(sqlConn, sqlTrans)
    End Function
 

@@ -4,7 +4,6 @@ Imports System.Data.SqlClient
 
 Public Enum Op
     [Equals]
-    Equal
     NotEqual
     LessThan
     GreaterThan
