@@ -206,7 +206,7 @@ Public Class OnSiteServiceBusinessEntityBase
         ''' </summary>
         Public ReadOnly Property EmailOptionsCode As OnSiteServiceCode
             Get
-                Return GetCode(OnSiteServiceDomainEnum.General, 2)
+                Return GetCode(OnSiteServiceDomainEnum.General, OnSiteServiceGeneralDomainEnum.EmailOptions)
             End Get
         End Property
 
@@ -218,13 +218,13 @@ Public Class OnSiteServiceBusinessEntityBase
             Get
                 ' Code 0 of the General domain holds the logging switches: Boolean2 for
                 ' warnings and Boolean1 for trace. Null means do not write.
-                Return GetCode(OnSiteServiceDomainEnum.General, 0).Boolean2.GetValueOrDefault
+                Return GetCode(OnSiteServiceDomainEnum.General, OnSiteServiceGeneralDomainEnum.LoggingTraceWarnings).Boolean2.GetValueOrDefault
             End Get
         End Property
 
         Public ReadOnly Property ShouldWriteTraceEntries As Boolean
             Get
-                Return GetCode(OnSiteServiceDomainEnum.General, 0).Boolean1.GetValueOrDefault
+                Return GetCode(OnSiteServiceDomainEnum.General, OnSiteServiceGeneralDomainEnum.LoggingTraceWarnings).Boolean1.GetValueOrDefault
             End Get
         End Property
 

@@ -476,10 +476,10 @@ Public Class ScheduledReportTask
     End Sub
 
     Private Sub ValidateSchedule()
-        ' The And operator evaluates both sides. When the schedule was never attached and
-        ' PersistenceState is not zero, validation is skipped, so a stored schedule is not loaded
-        ' just to validate it.
-        If m_Schedule Is Nothing And Me.PersistenceState <> 0 Then Return
+        ' The And operator evaluates both sides. When the schedule was never attached and the
+        ' task is not new, validation is skipped, so a stored schedule is not loaded just to
+        ' validate it.
+        If m_Schedule Is Nothing And Me.PersistenceState <> IPersistenceState.PersistenceStateEnum.IsNew Then Return
         ' This getter may load the schedule, or create a new ReportEmailer schedule if none
         ' exists.
         Schedule.Validate()
