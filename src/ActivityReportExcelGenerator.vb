@@ -8,7 +8,7 @@ Imports FenvoRix.Foundation
 ''' row per activity and one column per descriptor.
 ''' </summary>
 Public Class ActivityReportExcelGenerator
-    Inherits ReportExcelGenerator(Of Global.FenvoRix.OnSiteBusinessEntities.CombinedDisplayActivity)
+    Inherits ReportExcelGenerator(Of OnSiteBusinessEntities.CombinedDisplayActivity)
 
     Private m_ReferencedStoredSearchFilter As OnSiteBusinessEntities.StoredSearchFilter
 
@@ -20,7 +20,7 @@ Public Class ActivityReportExcelGenerator
     End Property
 
 
-    Public Sub New(storedSearchFilter As Global.FenvoRix.OnSiteBusinessEntities.StoredSearchFilter)
+    Public Sub New(storedSearchFilter As OnSiteBusinessEntities.StoredSearchFilter)
         m_ReferencedStoredSearchFilter = storedSearchFilter
 
         ' Only company or user activity filters are accepted. Any other filter fails here, when
@@ -30,14 +30,14 @@ Public Class ActivityReportExcelGenerator
         End If
     End Sub
 
-    Protected Overrides Function GetExcelColumns(exportInformation As List(Of Global.FenvoRix.OnSiteBusinessEntities.CombinedDisplayActivity)) As List(Of DataGridViewRowsExporterEPPlus.ExcelColumnEPPlus)
+    Protected Overrides Function GetExcelColumns(exportInformation As List(Of OnSiteBusinessEntities.CombinedDisplayActivity)) As List(Of DataGridViewRowsExporterEPPlus.ExcelColumnEPPlus)
         ' The column index i follows the order in GetColumnDescriptors. Cells use the same order,
         ' so each cell lines up with its header.
         Return GetColumnDescriptors().Select(Function(x, i) CreateExcelColumn(x.FriendlyName, x.Name, x.Type, i)).ToList
     End Function
 
 
-    Protected Overrides Function GetExcelCells(exportInformation As List(Of Global.FenvoRix.OnSiteBusinessEntities.CombinedDisplayActivity)) As List(Of DataGridViewRowsExporterEPPlus.ExcelCellEPPlus(Of Object))
+    Protected Overrides Function GetExcelCells(exportInformation As List(Of OnSiteBusinessEntities.CombinedDisplayActivity)) As List(Of DataGridViewRowsExporterEPPlus.ExcelCellEPPlus(Of Object))
         ' The row index is the activity's position in the export list. For example, the third
         ' activity becomes row index 2.
         Return exportInformation.SelectMany(Function(x, i) ConvertDynamicActivityToCells(x, i)).ToList
@@ -69,14 +69,14 @@ Public Class ActivityReportExcelGenerator
         Return activityGroups.Where(Function(g) g.GetDynamicActivities.Any).SelectMany(Function(x) x.GetDynamicActivities)
     End Function
 
-    Private Function ConvertDynamicActivityToCells(activity As Global.FenvoRix.OnSiteBusinessEntities.CombinedDisplayActivity, rowIndex As Integer) As IEnumerable(Of DataGridViewRowsExporterEPPlus.ExcelCellEPPlus(Of Object))
+    Private Function ConvertDynamicActivityToCells(activity As OnSiteBusinessEntities.CombinedDisplayActivity, rowIndex As Integer) As IEnumerable(Of DataGridViewRowsExporterEPPlus.ExcelCellEPPlus(Of Object))
         ' Cell column i and header column i come from the same descriptor list, so a reorder there
         ' moves both together.
         Return GetColumnDescriptors.Select(Function(cd, i) New DataGridViewRowsExporterEPPlus.ExcelCellEPPlus(Of Object)(activity, GetDefaultColumnFormatting(cd.Type), GetDefaultRowFormatting(), rowIndex, i))
     End Function
 
 
-    Private Function GenerateLoadOptions(onSiteSqlConn As SqlConnection, onSiteSqlTrans As SqlTransaction) As Global.FenvoRix.OnSiteBusinessEntities.ActivitySearchFilterState.ActivitySearchFilterLoadOptions
+    Private Function GenerateLoadOptions(onSiteSqlConn As SqlConnection, onSiteSqlTrans As SqlTransaction) As OnSiteBusinessEntities.ActivitySearchFilterState.ActivitySearchFilterLoadOptions
         ' A Static local in an instance method is kept per generator instance. The weak reference
         ' lets the collector reclaim the initialized state, which is then initialized again on the
         ' next call.

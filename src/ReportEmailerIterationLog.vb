@@ -45,8 +45,7 @@ Public Class ReportEmailerIterationLog
     End Function
 
     Public Function GenerateDescription() As String
-        Dim allLogEvents As New List(Of IterationLogEvent)
-        allLogEvents = GetLogEventCollections.SelectMany(Function(x) x).ToList()
+        Dim allLogEvents = GetLogEventCollections.SelectMany(Function(x) x).ToList()
         Dim errors = allLogEvents.AsEnumerable.Count(Function(x) x.ErroneousEntry)
 
         ' For example, 12 events with 3 erroneous gives "…through 12 item(s). 3 of which had
