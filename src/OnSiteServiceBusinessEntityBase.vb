@@ -180,11 +180,9 @@ Public Class OnSiteServiceBusinessEntityBase
 
         Public ReadOnly Property SmtpDetails() As OssSmtpEmail.OssSmtpDetails
             Get
-                With EmailOptionsCode
-                    ' A null port means 25 and a null SSL flag means off. Host, user name and
-                    ' password come from String1, String4 and String5.
-                    Return New OssSmtpEmail.OssSmtpDetails() With {.Host = EmailOptionsCode.String1, .SmtpUserName = EmailOptionsCode.String4, .SmtpPassword = EmailOptionsCode.String5, .EnableSsl = EmailOptionsCode.Boolean1.GetValueOrDefault, .PortNumber = If(EmailOptionsCode.Integer1, 25)}.GetSelf
-                End With
+                ' A null port means 25 and a null SSL flag means off. Host, user name and
+                ' password come from String1, String4 and String5.
+                Return New OssSmtpEmail.OssSmtpDetails() With {.Host = EmailOptionsCode.String1, .SmtpUserName = EmailOptionsCode.String4, .SmtpPassword = EmailOptionsCode.String5, .EnableSsl = EmailOptionsCode.Boolean1.GetValueOrDefault, .PortNumber = If(EmailOptionsCode.Integer1, 25)}.GetSelf
             End Get
         End Property
 
