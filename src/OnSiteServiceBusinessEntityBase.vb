@@ -182,7 +182,8 @@ Public Class OnSiteServiceBusinessEntityBase
             Get
                 ' A null port means 25 and a null SSL flag means off. Host, user name and
                 ' password come from String1, String4 and String5.
-                Return New OssSmtpEmail.OssSmtpDetails() With {.Host = EmailOptionsCode.String1, .SmtpUserName = EmailOptionsCode.String4, .SmtpPassword = EmailOptionsCode.String5, .EnableSsl = EmailOptionsCode.Boolean1.GetValueOrDefault, .PortNumber = If(EmailOptionsCode.Integer1, 25)}.GetSelf
+                Dim code = EmailOptionsCode
+                Return New OssSmtpEmail.OssSmtpDetails() With {.Host = code.String1, .SmtpUserName = code.String4, .SmtpPassword = code.String5, .EnableSsl = code.Boolean1.GetValueOrDefault, .PortNumber = If(code.Integer1, 25)}.GetSelf
             End Get
         End Property
 
